@@ -1,0 +1,9 @@
+namespace KConfigData {
+	/// <summary>
+	/// Display text paired with an opaque payload object.
+	/// </summary>
+	public class SerialDriversCommandData {
+		public string Text { get; set; }
+		public object Data { get; set; }
+	}
+}

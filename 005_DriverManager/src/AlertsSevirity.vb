@@ -1,0 +1,5 @@
+Public Enum AlertsSevirity
+    WARNING
+    CRITICAL
+    ERR
+End Enum
