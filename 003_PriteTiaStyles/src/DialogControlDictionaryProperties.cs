@@ -508,7 +508,7 @@ namespace PriteTia.Styles
         public static readonly DependencyProperty RenderOptionsBitmapScalingModeProperty =
             DependencyProperty.RegisterAttached("RenderOptionsBitmapScalingMode", typeof(BitmapScalingMode),
             typeof(DialogControlDictionaryProperties),
-            new UIPropertyMetadata(null));
+            new UIPropertyMetadata(BitmapScalingMode.Unspecified));
 
         public static BitmapScalingMode GetRenderOptionsBitmapScalingMode(DependencyObject obj)
         {

@@ -38,6 +38,7 @@ namespace MaestroService
         
         protected override void OnStop()
         {
+            _timer.Stop();
             TryKillProcess();
         }
 
@@ -64,7 +65,7 @@ namespace MaestroService
         /// </summary>
         private void StartProcess()
         {
-            var currentExe = Process.GetCurrentProcess().MainModule.FileName;
+            var currentExe = typeof(MaestroService).Assembly.Location;
             var pathToServerAppExe = Path.Combine(Path.GetDirectoryName(currentExe), "MaestroServerApplication.exe");
             try
             {
