@@ -113,12 +113,6 @@ Public Enum SerialStopBits
     StopBits_2
 End Enum
 
-Public Enum SerialParities
-    None
-    Odd
-    Even
-End Enum
-
 Public Enum DownloadStatus
     NotStarted = 0
     DowloadingNow = 1

@@ -149,7 +149,7 @@ Public Class Drivers
             RaiseEvent DriversSaved(GetInstance(), New EventArgs)
         Catch ex As Exception
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage(ex.ToString(), [String].Empty)
+                DriversGlobals.ShowMessage.Invoke(ex.ToString(), [String].Empty)
             End If
         End Try
     End Sub
@@ -595,7 +595,7 @@ Public Class Drivers
         Dim s = Encryption.LoadFile(fileName)
         If s Is Nothing OrElse ParseStream(s) = False Then
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("File " + fileName + " is invalid", [String].Empty)
+                DriversGlobals.ShowMessage.Invoke("File " + fileName + " is invalid", [String].Empty)
             End If
             Return result
         End If
@@ -606,7 +606,7 @@ Public Class Drivers
             String.IsNullOrWhiteSpace(tmpDriver.Revision) Then
 
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("File " + fileName + " is invalid (device / revision)", [String].Empty)
+                DriversGlobals.ShowMessage.Invoke("File " + fileName + " is invalid (device / revision)", [String].Empty)
             End If
             Return result
         End If

@@ -1120,7 +1120,7 @@ Public Class DriversTreeDlg
 
                     If String.IsNullOrEmpty(fVendorName) Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Illegal Vendor name.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Illegal Vendor name.", String.Empty)
                         End If
                         Exit Sub
                     End If
@@ -1130,7 +1130,7 @@ Public Class DriversTreeDlg
                     ' AVOID_SYMBOLS is also passed to the input box.
                     If fVendorName.Contains("\") Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Vendor name cannot contain backslash.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Vendor name cannot contain backslash.", String.Empty)
                         End If
                         Exit Sub
                     End If
@@ -1142,7 +1142,7 @@ Public Class DriversTreeDlg
                             fVendor.GetName().ToUpper().Equals(fVendorName.ToUpper()) Then
 
                             If DriversGlobals.ShowMessage IsNot Nothing Then
-                                DriversGlobals.ShowMessage("Vendor already exists!", String.Empty)
+                                DriversGlobals.ShowMessage.Invoke("Vendor already exists!", String.Empty)
                             End If
                             Exit Sub
                         End If
@@ -1171,14 +1171,14 @@ Public Class DriversTreeDlg
 
                     If String.IsNullOrEmpty(fDeviceName) Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Illegal Device name.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Illegal Device name.", String.Empty)
                         End If
                         Exit Sub
                     End If
 
                     If fDeviceName.Contains("\") Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Device name cannot contain backslash.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Device name cannot contain backslash.", String.Empty)
                         End If
                         Exit Sub
                     End If
@@ -1191,7 +1191,7 @@ Public Class DriversTreeDlg
                         ' compared with ToUpper in AddVendor.
                         If fDevice.GetName().Equals(fDeviceName) Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then
-                                DriversGlobals.ShowMessage("Device already exists!", String.Empty)
+                                DriversGlobals.ShowMessage.Invoke("Device already exists!", String.Empty)
                             End If
                             Exit Sub
                         End If
@@ -1239,14 +1239,14 @@ Public Class DriversTreeDlg
 
                     If String.IsNullOrEmpty(fRevisionName) Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Illegal Revision name.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Illegal Revision name.", String.Empty)
                         End If
                         Exit Sub
                     End If
 
                     If fRevisionName.Contains("\") Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Revision name cannot contain backslash.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Revision name cannot contain backslash.", String.Empty)
                         End If
                         Exit Sub
                     End If
@@ -1258,7 +1258,7 @@ Public Class DriversTreeDlg
                         ' Revision names are compared case-sensitively.
                         If fRevision.GetName().Equals(fRevisionName) Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then
-                                DriversGlobals.ShowMessage("Revision already exists!", String.Empty)
+                                DriversGlobals.ShowMessage.Invoke("Revision already exists!", String.Empty)
                             End If
                             Exit Sub
                         End If
@@ -1370,14 +1370,14 @@ Public Class DriversTreeDlg
                     If String.IsNullOrEmpty(fVendorName) Then
 
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Illegal Vendor name.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Illegal Vendor name.", String.Empty)
                         End If
                         Exit Sub
                     End If
 
                     If fVendorName.Contains("\") Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Vendor name cannot contain backslash.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Vendor name cannot contain backslash.", String.Empty)
                         End If
 
                         Exit Sub
@@ -1391,7 +1391,7 @@ Public Class DriversTreeDlg
                             If vendor.GetName().Equals(fVendorName) Then
 
                                 If DriversGlobals.ShowMessage IsNot Nothing Then
-                                    DriversGlobals.ShowMessage("Vendor name already exists!", String.Empty)
+                                    DriversGlobals.ShowMessage.Invoke("Vendor name already exists!", String.Empty)
                                 End If
 
                                 Exit Sub
@@ -1438,14 +1438,14 @@ Public Class DriversTreeDlg
                 If fDeviceName IsNot Nothing Then
                     If String.IsNullOrEmpty(fDeviceName) Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Illegal Device name.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Illegal Device name.", String.Empty)
                         End If
                         Exit Sub
                     End If
 
                     If fDeviceName.Contains("\") Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Device name cannot contain backslash.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Device name cannot contain backslash.", String.Empty)
                         End If
                         Exit Sub
                     End If
@@ -1455,7 +1455,7 @@ Public Class DriversTreeDlg
                         For Each fVendorDevice In _selectedDriver.GetVendor().GetDevices()
                             If fVendorDevice.GetName().Equals(fDeviceName) Then
                                 If DriversGlobals.ShowMessage IsNot Nothing Then
-                                    DriversGlobals.ShowMessage("Device name already exists!", String.Empty)
+                                    DriversGlobals.ShowMessage.Invoke("Device name already exists!", String.Empty)
                                 End If
                                 Exit Sub
                             End If
@@ -1499,7 +1499,7 @@ Public Class DriversTreeDlg
 
                     If String.IsNullOrEmpty(fRevisionName) Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Illegal Revision name.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Illegal Revision name.", String.Empty)
                         End If
 
                         Exit Sub
@@ -1507,7 +1507,7 @@ Public Class DriversTreeDlg
 
                     If fRevisionName.Contains("\") Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then
-                            DriversGlobals.ShowMessage("Revision name cannot contain backslash.", String.Empty)
+                            DriversGlobals.ShowMessage.Invoke("Revision name cannot contain backslash.", String.Empty)
                         End If
 
                         Exit Sub
@@ -1519,7 +1519,7 @@ Public Class DriversTreeDlg
                             If fRev.GetName().Equals(fRevisionName) Then
 
                                 If DriversGlobals.ShowMessage IsNot Nothing Then
-                                    DriversGlobals.ShowMessage("Revision name already exists!", String.Empty)
+                                    DriversGlobals.ShowMessage.Invoke("Revision name already exists!", String.Empty)
                                 End If
 
                                 Exit Sub

@@ -113,7 +113,7 @@ Public Class DriversWebLoadUtl
 
                                       Me.PopulateDriverDataList(ServerDrivers)
 
-                                      DownloadStatus = If(ServerDrivers IsNot Nothing, DriverManagerModel.KConfig3.DownloadStatus.DowloadingFinished, DriverManagerModel.KConfig3.DownloadStatus.DowloadingError)
+                                      DownloadStatus = If(ServerDrivers IsNot Nothing, DriverManagerModel.KConfig3.DownloadStatus.DowloadingSuccess, DriverManagerModel.KConfig3.DownloadStatus.DownloadingFailed)
                                       RaiseEvent DownloadStatusChanged(Me, New EventArgs())
                                   End Sub)
         End If

@@ -3,7 +3,9 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.IO;
 using System.Linq;
+using System.IO.IsolatedStorage;
 using System.Reflection;
+using Newtonsoft.Json;
 
 namespace KConfigData {
 	/// <summary>
@@ -63,6 +65,37 @@ namespace KConfigData {
 				return attributes[0].Description;
 			else
 				return value.ToString();
+		}
+
+		public static string SerializedObjectToJson(object value) {
+			return JsonConvert.SerializeObject(value, Formatting.None);
+		}
+
+		public static T DeserializedObjectToJson<T>(string json) {
+			return JsonConvert.DeserializeObject<T>(json);
+		}
+
+		/// <summary>
+		/// Keeps a user setting, under its key, in the user's isolated storage.
+		/// </summary>
+		public static void IsolatedStorageSet(string key, object value) {
+			using (var store = IsolatedStorageFile.GetUserStoreForAssembly())
+			using (var writer = new StreamWriter(new IsolatedStorageFileStream(key, FileMode.Create, store))) {
+				writer.Write(Convert.ToString(value));
+			}
+		}
+
+		/// <summary>
+		/// The setting kept under the key, or null when there is none.
+		/// </summary>
+		public static string IsolatedStorageGet(string key) {
+			using (var store = IsolatedStorageFile.GetUserStoreForAssembly()) {
+				if (!store.FileExists(key))
+					return null;
+				using (var reader = new StreamReader(new IsolatedStorageFileStream(key, FileMode.Open, store))) {
+					return reader.ReadToEnd();
+				}
+			}
 		}
 	}
 }

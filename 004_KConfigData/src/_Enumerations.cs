@@ -198,7 +198,13 @@ namespace KConfigData
         LEVEL_ROOT = 0,
         LEVEL_VENDOR = 1,
         LEVEL_DEVICE = 2,
-        LEVEL_REVISION = 3
+        LEVEL_REVISION = 3,
+        LEVEL_COMMAND = 4,
+        DriversRoot = LEVEL_ROOT,
+        VENDOR = LEVEL_VENDOR,
+        DEVICE = LEVEL_DEVICE,
+        REVISION = LEVEL_REVISION,
+        COMMAND = LEVEL_COMMAND
     }
 
     public enum EthernetProtocol
@@ -320,6 +326,13 @@ namespace KConfigData
         [Description("Site Control Message")] SitCtrlMsg = 9,
         [Description("WOL")] Wol = 10,
         [Description("Scenario")] Scenario = 11
+    }
+
+    public enum SerialParities
+    {
+        None,
+        Odd,
+        Even
     }
 
     public enum TableMode
