@@ -28,7 +28,7 @@ Module Catalogue
     End Function
 
     Function Names(drv As Drivers) As String
-        Return String.Join(";", drv.GetSortedVendors().SelectMany(Function(v) v.Devices.SelectMany(Function(d) d.Revisions.Select(
+        Return String.Join(";", drv.GetSortedVendors().SelectMany(Function(v) v.Devices.SelectMany(Function(d) d.Revisions.OrderBy(Function(r) r.Name).Select(
             Function(r) v.Name & "/" & d.Name & "/" & r.Name & ":" & String.Join(",", r.Commands.Select(Function(c) c.GetName()))))))
     End Function
 End Module
