@@ -137,8 +137,9 @@ namespace KPacketModel
                     {
                         Console.WriteLine("- Compressing file " + files[i] + "...");
                         // A manifest name with '/' marks a file inside a subfolder. The whole
-                        // folder is added once, and the folders already added are tracked so
-                        // repeats are skipped. Files without '/' go to the archive root.
+                        // folder is added once, under its own name, and the folders already added
+                        // are tracked so repeats are skipped. Files without '/' go to the archive
+                        // root.
                         if (xmlfiles[i].Contains("/")) {
                             string subDirName = xmlfiles[i].Substring(0, xmlfiles[i].IndexOf("/"));
                             if (files[i].Contains(subDirName))
@@ -148,7 +149,7 @@ namespace KPacketModel
                                 string directoryName = Path.Combine(files[i].Substring(0, files[i].IndexOf(subDirName)), subDirName);
                                 if(!subDirFiles.Contains(directoryName))
                                 {
-                                    zip.AddDirectory(directoryName);
+                                    zip.AddDirectory(directoryName, subDirName);
                                     subDirFiles.Add(directoryName);
                                 }
 
@@ -498,6 +499,7 @@ namespace KPacketModel
 
                         fs_format = false;
                         packetCreator.modelName = modelName;
+                        isList = false;
                         version = "FenvitixKptVersion";
                         packetSize = "150";
                         outputDir = Path.GetDirectoryName(dstKptFilePath);
