@@ -57,7 +57,7 @@ Public Class Scheduling
     End If
 
     ActiveMasterController = mc
-    If ba.Type = TriggerType.Scheduled Then
+    If ba.Type = TriggerType.Schedule Then
       Dim st As ScheduleTrigger = DirectCast(ba, ScheduleTrigger)
       _activeTrigger = DirectCast(st.Duplicate, ScheduleTrigger)
     End If
@@ -263,7 +263,7 @@ Public Class Scheduling
       ' Every scheduled trigger's Schedules is cleared first, so a trigger with no matching task
       ' ends up empty.
       For Each ba As BasicTrigger In ActiveMasterController.Triggers.Triggers
-        If ba.Type = TriggerType.Scheduled Then
+        If ba.Type = TriggerType.Schedule Then
           Dim st As ScheduleTrigger = CType(ba, ScheduleTrigger)
           st.Schedules.Clear()
           For Each _scheduleTask As ScheduleTask In _scheduleTaskList
@@ -345,8 +345,10 @@ Public Class Scheduling
         lstviewST.Items(0).Selected = True
       Else                          'exit edit mode
         _mode = ListViewMode.READ
-        ' Cancel rebinds the rows from the snapshot taken when edit mode was entered.
+        ' Cancel rebinds the rows from the snapshot taken when edit mode was entered, and the
+        ' task list follows the rows, so Close writes the snapshot back.
         ListViewDataBind(_tempList)
+        Refresh_scheduleTaskList()
         btnEdit.Text = "Edit"
         lstviewST.FullRowSelect = False
         btnDelete.Enabled = False
