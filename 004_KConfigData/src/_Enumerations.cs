@@ -90,7 +90,10 @@ namespace KConfigData
         Editing,
         Up,
         Down,
-        None
+        None,
+        Add = Adding,
+        Delete = Deleting,
+        Rename = Editing
     }
 
     /// <summary>

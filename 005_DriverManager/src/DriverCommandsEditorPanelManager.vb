@@ -115,7 +115,7 @@ Public Class DriverCommandsEditorPanelManager
 	''' Compares by reference, so a selection not in the list gives False, as do no groups or no
 	''' selection.
 	''' </summary>
-	Public Function IsFirstItemSelected() As Boolean
+	Public Function IsFirstItemSelected() As Boolean Implements IEditorPanelModel.IsFirstItemSelected
 		Dim result As Boolean = False
         If _items IsNot Nothing AndAlso _items.Count > 0 AndAlso _selectedItem IsNot Nothing Then
             result = _items.FirstOrDefault Is _selectedItem
@@ -123,7 +123,7 @@ Public Class DriverCommandsEditorPanelManager
 		Return result
 	End Function
 
-	Public Function IsLastItemSelected() As Boolean
+	Public Function IsLastItemSelected() As Boolean Implements IEditorPanelModel.IsLastItemSelected
 		Dim result As Boolean = False
         If _items IsNot Nothing AndAlso _items.Count > 0 AndAlso _selectedItem IsNot Nothing Then
             result = _items.LastOrDefault Is _selectedItem

@@ -239,9 +239,9 @@ Public Class DriverCommandsTreeEditorManager
                 Case CommandTreeActionType.Rename
                     Dim name = DriverManagerModel.KConfig3.DriversGlobals.ShowInputBoxDialog("Rename Command Group", selectedGroup.Name, String.Empty)
                     If name Is Nothing Then Exit Sub
-                    ' Group names are checked for clashes under CommandGroupTypes.Api, the same
+                    ' Group names are checked for clashes under CommandGroupTypes.SerialIR, the same
                     ' type used to look groups up elsewhere in the tree editor.
-                    If Not name.Equals(selectedGroup.Name) AndAlso _xml.GetGroupByName(name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api) IsNot Nothing Then
+                    If Not name.Equals(selectedGroup.Name) AndAlso _xml.GetGroupByName(name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR) IsNot Nothing Then
                         DriverManagerModel.KConfig3.DriversGlobals.ShowMessage?.Invoke("Command Group Error", "Illegal Command Group name.")
                         Exit Sub
                     End If
@@ -252,13 +252,13 @@ Public Class DriverCommandsTreeEditorManager
                     GroupEditorPanelModel.SelectedItem = GroupEditorPanelModel.Items(i)
                 Case CommandTreeActionType.Up
                     _xml.CommandGroups.RemoveAt(i)
-                    If _xml.GetGroupByName(selectedGroup.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api) IsNot Nothing Then Exit Sub  'Item Already Exists
+                    If _xml.GetGroupByName(selectedGroup.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR) IsNot Nothing Then Exit Sub  'Item Already Exists
                     _xml.CommandGroups.Insert(i - 1, selectedGroup)
                     InitGroups(GetSelectedXmlDeviceType)
                     GroupEditorPanelModel.SelectedItem = GroupEditorPanelModel.Items(i - 1)
                 Case CommandTreeActionType.Down
                     _xml.CommandGroups.RemoveAt(i)
-                    If _xml.GetGroupByName(selectedGroup.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api) IsNot Nothing Then Exit Sub  'Item Already Exists
+                    If _xml.GetGroupByName(selectedGroup.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR) IsNot Nothing Then Exit Sub  'Item Already Exists
                     _xml.CommandGroups.Insert(i + 1, selectedGroup)
                     InitGroups(GetSelectedXmlDeviceType)
                     GroupEditorPanelModel.SelectedItem = GroupEditorPanelModel.Items(i + 1)
@@ -297,7 +297,7 @@ Public Class DriverCommandsTreeEditorManager
                 Case CommandTreeActionType.Rename
                     Dim name = DriverManagerModel.KConfig3.DriversGlobals.ShowInputBoxDialog("Rename Command Name", selectedCommand.Name, String.Empty)
                     If name Is Nothing Then Exit Sub
-                    If Not name.Equals(selectedCommand.Name) AndAlso _xml.GetCommandByName(name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api) IsNot Nothing Then
+                    If Not name.Equals(selectedCommand.Name) AndAlso _xml.GetCommandByName(name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR) IsNot Nothing Then
                         DriverManagerModel.KConfig3.DriversGlobals.ShowMessage?.Invoke("Command Name Error", "Illegal Command Name.")
                         Exit Sub
                     End If
@@ -306,17 +306,17 @@ Public Class DriverCommandsTreeEditorManager
                     CommandsEditorPanelModel.SelectedItem = CommandsEditorPanelModel.Items(i)
                 Case CommandTreeActionType.Up
                     ' The parent group is looked up by the selected group's displayed name under
-                    ' the Api type.
-                    Dim parentGroup = _xml.GetGroupByName(GroupEditorPanelModel.SelectedItem.Text, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api)
+                    ' the SerialIR type.
+                    Dim parentGroup = _xml.GetGroupByName(GroupEditorPanelModel.SelectedItem.Text, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR)
                     parentGroup.Commands.RemoveAt(i)
-                    If _xml.GetCommandByName(selectedCommand.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api) IsNot Nothing Then Exit Sub  'Item Already Exists
+                    If _xml.GetCommandByName(selectedCommand.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR) IsNot Nothing Then Exit Sub  'Item Already Exists
                     parentGroup.Commands.Insert(i - 1, selectedCommand)
                     InitCommands(parentGroup)
                     CommandsEditorPanelModel.SelectedItem = CommandsEditorPanelModel.Items(i - 1)
                 Case CommandTreeActionType.Down
-                    Dim parentGroup = _xml.GetGroupByName(GroupEditorPanelModel.SelectedItem.Text, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api)
+                    Dim parentGroup = _xml.GetGroupByName(GroupEditorPanelModel.SelectedItem.Text, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR)
                     parentGroup.Commands.RemoveAt(i)
-                    If _xml.GetCommandByName(selectedCommand.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api) IsNot Nothing Then Exit Sub  'Item Already Exists
+                    If _xml.GetCommandByName(selectedCommand.Name, DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR) IsNot Nothing Then Exit Sub  'Item Already Exists
                     parentGroup.Commands.Insert(i + 1, selectedCommand)
                     InitCommands(parentGroup)
                     CommandsEditorPanelModel.SelectedItem = CommandsEditorPanelModel.Items(i + 1)
@@ -459,7 +459,7 @@ Public Class DriverCommandsTreeEditorManager
         Try
             ' A Nothing selection leaves the visibility flags and currentType unchanged.
             If Me.SelectedType IsNot Nothing Then
-                ' Both views are hidden first so that only one ends up visible. Api shows the
+                ' Both views are hidden first so that only one ends up visible. SerialIR shows the
                 ' command tree, while Tables and Queries share the table panel.
                 IsSerialIrVisible = False
                 IsTablesVisible = False
@@ -469,7 +469,7 @@ Public Class DriverCommandsTreeEditorManager
                 ' the third entry has index 2 and would map to 2, not 5.
                 currentType = TypeList.IndexOf(Me.SelectedType)
                 Select Case currentType
-                    Case DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Api
+                    Case DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.SerialIR
                         IsSerialIrVisible = True
                     Case DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Tables
                         InitTables()
@@ -610,7 +610,7 @@ Public Class DriverCommandsTreeEditorManager
 #Region " Init Tables & Queries "
 
     ''' <summary>
-    ''' For the Api type this does nothing, because the table panel is hidden.
+    ''' For the SerialIR type this does nothing, because the table panel is hidden.
     ''' </summary>
     Private Sub InitTablesAndQueries()
         Select Case currentType
