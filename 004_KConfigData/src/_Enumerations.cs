@@ -76,7 +76,11 @@ namespace KConfigData
     {
         Empty,
         Error,
-        Valid
+        Valid,
+        SYNTAX_NONE = Empty,
+        SYNTAX_ERROR = Error,
+        SYNTAX_OK = Valid,
+        Invalid = Error
     }
 
     /// <summary>

@@ -1088,9 +1088,9 @@ Public Class DriverQueryDetailsManager
             End If
 
             If (Not Me.CurrentQuery.QueryFormat.AnswerFormat = AnswerFormat.Text) Then
-                ' With numeric answer formats, every operator except In needs a single integer.
+                ' With numeric answer formats, every operator except BETWEEN needs a single integer.
                 ' With hex display the data is decoded from bytes first.
-                If (Not (New ResultOperators(Me._driverQueryItemManagerList(index).OperatorStatus))._operator = ResultOperator.In) Then
+                If (Not (New ResultOperators(Me._driverQueryItemManagerList(index).OperatorStatus))._operator = ResultOperator.BETWEEN) Then
                     Try
                         If Me.IsHex Then
                             Dim temp = Convert.ToInt32(DriversGlobals.BytesVectorToDecimal(Drivers.MixList2Bytes(Me._driverQueryItemManagerList(index).CommandData, False, True)))
@@ -1104,7 +1104,7 @@ Public Class DriverQueryDetailsManager
                     End Try
                 Else
                     Try
-                        ' In needs two integers, such as "10,20". Their order does not matter
+                        ' BETWEEN needs two integers, such as "10,20". Their order does not matter
                         ' because min and max are taken. "10" alone fails on the missing second
                         ' value, while values after the second are not read.
                         Dim params = Me._driverQueryItemManagerList(index).CommandData.Split(CChar(","))
@@ -1198,7 +1198,7 @@ Public Class DriverQueryDetailsManager
         If (isFullList) Then
             Me._resultOperatorList = System.Enum.GetValues(GetType(ResultOperator)).Cast(Of ResultOperator).Select(Function(x) New ResultOperators(x)).ToList
         Else
-            Me._resultOperatorList = New List(Of ResultOperators) From {New ResultOperators(ResultOperator.Equal)}
+            Me._resultOperatorList = New List(Of ResultOperators) From {New ResultOperators(ResultOperator.EQUALT_TO)}
         End If
 
         OperatorList = If(Me._resultOperatorList.Count <= 0, New List(Of String),
@@ -1272,7 +1272,7 @@ Public Class DriverQueryDetailsManager
 
             Me._driverTestCommandManager.CurrentCommandShared = Nothing
             Me._driverTestCommandManager.CurrentCommandNonShared = Nothing
-            Me._driverTestCommandManager.CurrentRoot = TreeRoots.ROOT_QUERIES
+            Me._driverTestCommandManager.CurrentRoot = TreeRoots.Queries
             Me._driverTestCommandManager.EthernetProps = Me.currentRevision.EthernetSettings
             Me._driverTestCommandManager.SerialProps = Me.currentRevision.SerialSettings
             Me._driverTestCommandManager.Query = Me.CurrentQuery
@@ -1441,7 +1441,7 @@ Public Class DriverQueryDetailsManager
             Return System.Enum.GetValues(GetType(ResultOperator)).Cast(Of ResultOperator).FirstOrDefault(Function(x) Me.SelectedAnswFormat = Me.AnswFormatList(CInt(x)))
         End If
 
-        Return ResultOperator.Equal
+        Return ResultOperator.EQUALT_TO
     End Function
 
     Private Sub EditCommandDataChanged(sender As Object, e As EventArgs)

@@ -534,7 +534,7 @@ Public Class DriverTableDetailsManager
             End If
         Else
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage(String.Empty, "Please recheck your selected values.")
+                DriversGlobals.ShowMessage.Invoke(String.Empty, "Please recheck your selected values.")
             End If
         End If
     End Sub
@@ -747,7 +747,7 @@ Public Class DriverTableDetailsManager
         End If
         If Not String.IsNullOrEmpty(command) And result Is Nothing Then
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("Invalid command data", String.Empty)
+                DriversGlobals.ShowMessage.Invoke("Invalid command data", String.Empty)
             End If
             Return False
         End If
@@ -794,7 +794,7 @@ Public Class DriverTableDetailsManager
             _driverTestCommandManager.CurrentCommandNonShared = Nothing
 
             _driverTestCommandManager.IsVisible = True
-            _driverTestCommandManager.CurrentRoot = TreeRoots.GlobalCommands
+            _driverTestCommandManager.CurrentRoot = TreeRoots.Tables
 
             _driverTestCommandManager.EthernetProps = Me.CurrentRevision.EthernetSettings
             _driverTestCommandManager.SerialProps = Me.CurrentRevision.SerialSettings
@@ -839,7 +839,7 @@ Public Class DriverTableDetailsManager
         Dim tempResult As Boolean = True
         If TableNameEditable AndAlso String.IsNullOrEmpty(TableNameText) Then
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("Table Name Error", "Table Name Cannot be Empty.")
+                DriversGlobals.ShowMessage.Invoke("Table Name Error", "Table Name Cannot be Empty.")
             End If
             tempResult = False
         End If
@@ -847,23 +847,23 @@ Public Class DriverTableDetailsManager
         ' TableList holds the new name, compared case-insensitively.
         If TableNameEditable AndAlso (Not TableName.Equals(TableNameText)) AndAlso ((CurrentRevision.GetTableCommands(TableNameText, True).Count > 0) OrElse (TableList IsNot Nothing AndAlso TableList.Count > 0 AndAlso TableList.Any(Function(x) x.ToLower = TableNameText.ToLower))) Then
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("Table Name Error", "Table Name Exists.")
+                DriversGlobals.ShowMessage.Invoke("Table Name Error", "Table Name Exists.")
             End If
             tempResult = False
         End If
         If DriverTableItemList Is Nothing OrElse DriverTableItemList.Count = 0 Then
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("Table Items Error", "Table Items Cannot be Empty.")
+                DriversGlobals.ShowMessage.Invoke("Table Items Error", "Table Items Cannot be Empty.")
             End If
             tempResult = False
         ElseIf DriverTableItemList.Any(Function(x) x.CommandSyntaxCurrentState = CommandSyntaxState.Invalid) Then
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("Table Items Error", "Table Item is not Valid")
+                DriversGlobals.ShowMessage.Invoke("Table Items Error", "Table Item is not Valid")
             End If
             tempResult = False
         ElseIf DriverTableItemList.Any(Function(x) x.CommandSyntaxCurrentState = CommandSyntaxState.Empty) Then
             If DriversGlobals.ShowMessage IsNot Nothing Then
-                DriversGlobals.ShowMessage("Table Items Error", "Table Item cannot be Empty")
+                DriversGlobals.ShowMessage.Invoke("Table Items Error", "Table Item cannot be Empty")
             End If
             tempResult = False
         End If

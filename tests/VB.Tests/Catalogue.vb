@@ -9,7 +9,7 @@ Module Catalogue
         Dim dir = Path.Combine(Path.GetTempPath(), "kcfg-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Messages.Clear()
-        DriversGlobals.ShowMessage = Sub(text, title) Messages.Add(text)
+        DriversGlobals.ShowMessage = Sub(first, second) Messages.Add(String.Join(" ", {first, second}.Where(Function(t) Not String.IsNullOrEmpty(t))))
         Drivers.DriversFileName = dir & "\" & Drivers.CONFIG_DRIVERS
         Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_NA)
         Drivers.LoadDefault()

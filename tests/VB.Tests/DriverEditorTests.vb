@@ -54,14 +54,14 @@ Public Class DriverEditorTests
         answers.Enqueue("Picture") : editor.GroupAction(CommandTreeActionType.Add)
         answers.Enqueue("Brightness_Up") : editor.CommandsAction(CommandTreeActionType.Add)
         answers.Enqueue("Power_On") : editor.CommandsAction(CommandTreeActionType.Add)
-        Assert.Equal({"Command Name Error"}, Messages)
+        Assert.Equal({"Command Name Error Illegal Command Name."}, Messages)
         answers.Enqueue("Contrast_Up") : editor.CommandsAction(CommandTreeActionType.Add)
         Assert.Equal("Brightness_Up,Contrast_Up", Texts(editor.CommandsEditorPanelModel))
         answers.Enqueue("Contrast_Plus") : editor.CommandsAction(CommandTreeActionType.Rename)
         editor.CommandsEditorPanelModel.SelectedItem = editor.CommandsEditorPanelModel.Items(0)
         editor.CommandsAction(CommandTreeActionType.Delete)
         answers.Enqueue("Volume") : editor.GroupAction(CommandTreeActionType.Rename)
-        Assert.Equal({"Command Name Error", "Command Group Error"}, Messages)
+        Assert.Equal({"Command Name Error Illegal Command Name.", "Command Group Error Illegal Command Group name."}, Messages)
         ' Unticking a group takes it out of the device type.
         editor.DeviceEditorPanelModel.SelectedItem = editor.DeviceEditorPanelModel.Items(1)
         editor.GroupEditorPanelModel.Items.First(Function(i) i.Text = "Volume").IsChecked = False
