@@ -100,6 +100,7 @@ Public Enum SerialBaudRates As Integer
 End Enum
 
 Public Enum SerialDataBits
+    FIVE_LEGACY = 5
     DataBits_7 = 7
     DataBits_8 = 8
     DataBits_9 = 9

@@ -80,7 +80,10 @@ namespace KConfigData
         SYNTAX_NONE = Empty,
         SYNTAX_ERROR = Error,
         SYNTAX_OK = Valid,
-        Invalid = Error
+        Invalid = Error,
+        CLEARED = Empty,
+        FORMAT_ERROR = Error,
+        SUCCESS_FORMAT = Valid
     }
 
     /// <summary>
@@ -211,7 +214,8 @@ namespace KConfigData
         VENDOR = LEVEL_VENDOR,
         DEVICE = LEVEL_DEVICE,
         REVISION = LEVEL_REVISION,
-        COMMAND = LEVEL_COMMAND
+        COMMAND = LEVEL_COMMAND,
+        REVISION_LEVEL = LEVEL_REVISION
     }
 
     public enum EthernetProtocol

@@ -608,7 +608,7 @@ Public Class MainDriverEditorManager
                             ' IR, then serial. If several groups hold the name, each one gets the
                             ' command.
                             If cmndSh.Name.Trim.Equals(cmnd.ToString().Trim()) Then
-                                If (cmnd.IsSerialReply() = True) Then
+                                If (cmnd.IsSerialReply = True) Then
                                     cmndSh.CommandInfoSerialReply = cmnd
                                     group.HasSerialReply = True
                                     _hasCommandsSerialReply = True
@@ -1027,14 +1027,14 @@ Public Class MainDriverEditorManager
             ' the enum's default value.
             If SelectedDriverData.Level = CommandsLevels.LEVEL_COMMANDS Then
                 groupName_ = SelectedDriverData.Parent.Name
-                root_type = If(SelectedDriverData.Parent.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.TABLE, If(SelectedDriverData.Parent.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.QUERY, CommandsTreeXml.CommandGroupTypes.COMMAND))
+                root_type = If(SelectedDriverData.Parent.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.Tables, If(SelectedDriverData.Parent.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.Queries, CommandsTreeXml.CommandGroupTypes.SerialIR))
             ElseIf SelectedDriverData.Level = CommandsLevels.LEVEL_GROUPS Then
                 groupName_ = SelectedDriverData.Name
-                root_type = If(SelectedDriverData.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.TABLE, If(SelectedDriverData.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.QUERY, CommandsTreeXml.CommandGroupTypes.COMMAND))
+                root_type = If(SelectedDriverData.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.Tables, If(SelectedDriverData.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.Queries, CommandsTreeXml.CommandGroupTypes.SerialIR))
             End If
             Dim nameType As String = "Command"
-            If (root_type = CommandsTreeXml.CommandGroupTypes.TABLE) Then nameType = "Table"
-            If (root_type = CommandsTreeXml.CommandGroupTypes.QUERY) Then nameType = "Query"
+            If (root_type = CommandsTreeXml.CommandGroupTypes.Tables) Then nameType = "Table"
+            If (root_type = CommandsTreeXml.CommandGroupTypes.Queries) Then nameType = "Query"
 
             selectedGroup = _tree.GetGroupByName(groupName_, root_type)
 
@@ -1240,11 +1240,11 @@ Public Class MainDriverEditorManager
                             Else
                                 Dim msg_result = DriversGlobals.GetDialogMessageResult IsNot Nothing AndAlso DriversGlobals.GetDialogMessageResult.Invoke(String.Empty, "Do you want to copy " & src.Name & " Command to " & dst.Name & "?")
                                 If msg_result Then
-                                    If srcGroupType = CommandsTreeXml.CommandGroupTypes.COMMAND Then
+                                    If srcGroupType = CommandsTreeXml.CommandGroupTypes.SerialIR Then
                                         CopySerialIR(src, dst, srcCommandShared, dstCommandShared, srcCommandNonShared, dstCommandNonShared)
-                                    ElseIf srcGroupType = CommandsTreeXml.CommandGroupTypes.TABLE Then
+                                    ElseIf srcGroupType = CommandsTreeXml.CommandGroupTypes.Tables Then
                                         CopyTable(src, dst, srcCommandShared, dstCommandShared, srcCommandNonShared, dstCommandNonShared)
-                                    ElseIf srcGroupType = CommandsTreeXml.CommandGroupTypes.QUERY Then
+                                    ElseIf srcGroupType = CommandsTreeXml.CommandGroupTypes.Queries Then
                                         CopyQuery(src, dst, srcCommandShared, dstCommandShared)
                                     End If
                                     ' The rebuild runs only after a confirmed copy and keeps the
@@ -1278,7 +1278,7 @@ Public Class MainDriverEditorManager
                 If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(nameType & " Error", "Illegal " & nameType & " name.")
                 Return Nothing
             End If
-            If root_type = CommandsTreeXml.CommandGroupTypes.COMMAND Then
+            If root_type = CommandsTreeXml.CommandGroupTypes.SerialIR Then
                 newCommandName = CheckNewCommandNameByCurrentRevision(newCommandName, correctNewName)
                 If (newCommandName Is Nothing) Then
                     Return Nothing
@@ -1290,7 +1290,7 @@ Public Class MainDriverEditorManager
                 drvFile.Revision = _currentRevision.GetName()
 
                 ' The overwrite mode is set on Drivers before AddCommands and is not reset here.
-                Drivers.SetOverwriteMode(Drivers.OverwriteMode.UseMine)
+                Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_ALL)
                 drvFile.Commands = New List(Of Command)
                 Dim newCmd = New Command(newCommandName)
                 ' The kind comes from the root above the selected node.
@@ -1298,7 +1298,7 @@ Public Class MainDriverEditorManager
                 newCmd.IsIR = (SelectedDriverData.GetLastParent().Index = TreeRoots.IR)
                 drvFile.Commands.Add(newCmd)
                 _currentRevision.AddCommands(drvFile)
-            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.TABLE Then
+            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Tables Then
                 For Each child In SelectedDriverData.Children
                     If child.Name.Equals(newCommandName) Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(nameType & " Error", nameType & " name exists in the group '" & SelectedDriverData.Name & "'")
@@ -1312,7 +1312,7 @@ Public Class MainDriverEditorManager
                 _currentRevision.Commands.Add(newCmd)
                 newCmd.CommandTable = newCommandName
                 newCmd.CommandTableIndex = 0
-            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.QUERY Then
+            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Queries Then
                 ' AddQuery returns False when the name is taken.
                 If (Not _currentRevision.AddQuery(newCommandName.Trim())) Then
                     Dim groupname = _tree.GetCommandGroupByCommandName(newCommandName, root_type)
@@ -1386,9 +1386,9 @@ Public Class MainDriverEditorManager
     Private Function GetRootType(ByVal drvrData As DriverData) As CommandsTreeXml.CommandGroupTypes
         Dim root_type As CommandsTreeXml.CommandGroupTypes
         If drvrData.Level = CommandsLevels.LEVEL_COMMANDS Then
-            root_type = If(drvrData.Parent.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.TABLE, If(drvrData.Parent.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.QUERY, CommandsTreeXml.CommandGroupTypes.COMMAND))
+            root_type = If(drvrData.Parent.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.Tables, If(drvrData.Parent.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.Queries, CommandsTreeXml.CommandGroupTypes.SerialIR))
         ElseIf drvrData.Level = CommandsLevels.LEVEL_GROUPS Then
-            root_type = If(drvrData.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.TABLE, If(drvrData.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.QUERY, CommandsTreeXml.CommandGroupTypes.COMMAND))
+            root_type = If(drvrData.Parent.Index = TreeRoots.Tables, CommandsTreeXml.CommandGroupTypes.Tables, If(drvrData.Parent.Index = TreeRoots.Queries, CommandsTreeXml.CommandGroupTypes.Queries, CommandsTreeXml.CommandGroupTypes.SerialIR))
         End If
         Return root_type
     End Function
@@ -1408,8 +1408,8 @@ Public Class MainDriverEditorManager
     ''' </summary>
     Private Function GetNameType(ByVal root_type As CommandsTreeXml.CommandGroupTypes) As String
         Dim nameType As String = "Command"
-        If (root_type = CommandsTreeXml.CommandGroupTypes.TABLE) Then nameType = "Table"
-        If (root_type = CommandsTreeXml.CommandGroupTypes.QUERY) Then nameType = "Query"
+        If (root_type = CommandsTreeXml.CommandGroupTypes.Tables) Then nameType = "Table"
+        If (root_type = CommandsTreeXml.CommandGroupTypes.Queries) Then nameType = "Query"
         Return nameType
     End Function
 
@@ -1643,7 +1643,7 @@ Public Class MainDriverEditorManager
                 drvFile.Device = _currentDevice.GetName()
                 drvFile.Revision = _currentRevision.GetName()
 
-                Drivers.SetOverwriteMode(Drivers.OverwriteMode.UseMine)
+                Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_ALL)
                 drvFile.Commands = New List(Of Command)
                 selCommand = New Command(CommandInfoModel.CommandName)
                 selCommand.IsSerialReply = (SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies)
@@ -1700,13 +1700,13 @@ Public Class MainDriverEditorManager
             Dim nameType As String = GetNameType(root_type)
             Dim selectedCommandNonShared As Command = GetSelectedCommandNonShared()
             If DriversGlobals.GetDialogMessageResult IsNot Nothing AndAlso DriversGlobals.GetDialogMessageResult.Invoke(String.Empty, "Are you sure you want to delete this " & nameType & "?") Then
-                If root_type = CommandsTreeXml.CommandGroupTypes.COMMAND Then
+                If root_type = CommandsTreeXml.CommandGroupTypes.SerialIR Then
                     If (selectedCommandNonShared IsNot Nothing) Then
                         _currentRevision.GetCommands.Remove(selectedCommandNonShared)
                     End If
-                ElseIf root_type = CommandsTreeXml.CommandGroupTypes.TABLE Then
+                ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Tables Then
                     _currentRevision.RemoveTable(SelectedDriverData.Name)
-                ElseIf root_type = CommandsTreeXml.CommandGroupTypes.QUERY Then
+                ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Queries Then
                     _currentRevision.RemoveQuery(SelectedDriverData.Name)
                 End If
             End If
@@ -1738,7 +1738,7 @@ Public Class MainDriverEditorManager
                         If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(nameType & " Error", "Illegal " & nameType & " name.")
                         Return
                     End If
-                    If root_type = CommandsTreeXml.CommandGroupTypes.COMMAND Then
+                    If root_type = CommandsTreeXml.CommandGroupTypes.SerialIR Then
                         If Not _currentRevision.GetCommandByName(newCommandName, SelectedDriverData.Parent.Index = TreeRoots.IR, SelectedDriverData.Parent.Index = TreeRoots.Serial_Replies, True) Is Nothing Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(nameType & " Error", nameType & " Name Exists.")
                             Return
@@ -1748,7 +1748,7 @@ Public Class MainDriverEditorManager
                         drvFile.Device = _currentDevice.GetName()
                         drvFile.Revision = _currentRevision.GetName()
 
-                        Drivers.SetOverwriteMode(Drivers.OverwriteMode.UseMine)
+                        Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_ALL)
                         drvFile.Commands = New List(Of Command)
                         Dim newCommand As Command = Nothing
                         If (selectedGroup Is Nothing) Then
@@ -1774,7 +1774,7 @@ Public Class MainDriverEditorManager
                         End If
                         _currentRevision.AddCommands(drvFile)
                         nameStr = newCommand.Description
-                    ElseIf root_type = CommandsTreeXml.CommandGroupTypes.TABLE Then
+                    ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Tables Then
                         ' A table name counts as taken when the revision has any row with it.
                         If _currentRevision.GetTableCommands(newCommandName, True).Count > 0 Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke("Table Name Error", "Table Name Exists.")
@@ -1791,7 +1791,7 @@ Public Class MainDriverEditorManager
                             newCmnd.CommandTable = newCommandName
                             _currentRevision.Commands.Add(newCmnd)
                         Next
-                    ElseIf root_type = CommandsTreeXml.CommandGroupTypes.QUERY Then
+                    ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Queries Then
                         If Not _currentRevision.GetQuery(newCommandName) Is Nothing Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke("Query Name Error", "Query Name Exists.")
                             Return
@@ -1820,18 +1820,18 @@ Public Class MainDriverEditorManager
             Dim root_type As CommandsTreeXml.CommandGroupTypes = GetRootType()
             Dim moveBy As Integer = 0
             Dim selectedCommandNonShared As Command = GetSelectedCommandNonShared()
-            If root_type = CommandsTreeXml.CommandGroupTypes.COMMAND Then
+            If root_type = CommandsTreeXml.CommandGroupTypes.SerialIR Then
                 Dim cmnd As Command = CType(SelectedDriverData.PrevNode.TreeNodeObject, Command)
                 Dim index = _currentRevision.GetCommands().IndexOf(cmnd)
                 _currentRevision.GetCommands().Remove(selectedCommandNonShared)
                 _currentRevision.GetCommands().Insert(index, selectedCommandNonShared)
-            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.QUERY Then
+            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Queries Then
                 Dim cmnd As Query = CType(SelectedDriverData.TreeNodeObject, Query)
                 Dim cmndPrev As Query = CType(SelectedDriverData.PrevNode.TreeNodeObject, Query)
                 Dim index = _currentRevision.Queries.IndexOf(cmndPrev)
                 _currentRevision.RemoveQuery(SelectedDriverData.Name)
                 _currentRevision.Queries.Insert(index, cmnd)
-            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.TABLE Then
+            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Tables Then
                 ' Only a table's "_0" row moves. The tree places a non-shared table where the
                 ' first of its rows appears in the command list.
                 Dim cmnd As Command = _currentRevision.GetCommandByName(String.Concat(SelectedDriverData.Name, "_0"), False, False, True)
@@ -1855,18 +1855,18 @@ Public Class MainDriverEditorManager
             Dim root_type As CommandsTreeXml.CommandGroupTypes = GetRootType()
             Dim moveBy As Integer = 0
             Dim selectedCommandNonShared As Command = GetSelectedCommandNonShared()
-            If root_type = CommandsTreeXml.CommandGroupTypes.COMMAND Then
+            If root_type = CommandsTreeXml.CommandGroupTypes.SerialIR Then
                 Dim cmnd As Command = CType(SelectedDriverData.NextNode.TreeNodeObject, Command)
                 Dim index = _currentRevision.GetCommands().IndexOf(cmnd)
                 _currentRevision.GetCommands().Remove(selectedCommandNonShared)
                 _currentRevision.GetCommands().Insert(index, selectedCommandNonShared)
-            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.QUERY Then
+            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Queries Then
                 Dim cmnd As Query = CType(SelectedDriverData.TreeNodeObject, Query)
                 Dim cmndNext As Query = CType(SelectedDriverData.NextNode.TreeNodeObject, Query)
                 Dim index = _currentRevision.Queries.IndexOf(cmndNext)
                 _currentRevision.RemoveQuery(SelectedDriverData.Name)
                 _currentRevision.Queries.Insert(index, cmnd)
-            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.TABLE Then
+            ElseIf root_type = CommandsTreeXml.CommandGroupTypes.Tables Then
                 Dim cmnd As Command = _currentRevision.GetCommandByName(String.Concat(SelectedDriverData.Name, "_0"), False, False, True)
                 Dim cmndNext As Command = _currentRevision.GetCommandByName(String.Concat(SelectedDriverData.NextNode.Name, "_0"), False, False, True)
                 Dim index = _currentRevision.GetCommands().IndexOf(cmndNext)

@@ -9,17 +9,6 @@ using System.Net.Sockets;
 using System.Text;
 using KComm.Parameters;
 
-namespace KComm
-{
-    public static class Types
-    {
-        public enum connection_type_e
-        {
-            ct_none = 0
-        }
-    }
-}
-
 namespace KComm.Parameters
 {
     public enum CONNECTION_TYPE
@@ -46,6 +35,14 @@ namespace KComm.Protocols
 
 namespace KComm.Connections
 {
+    public static class Types
+    {
+        public enum connection_type_e
+        {
+            ct_none = 0
+        }
+    }
+
     /// <summary>
     /// A link to a device. A reply ends with a line end; while IsDistrictReturn is set, a reply
     /// is read on until it holds the marker that the caller waits for.
