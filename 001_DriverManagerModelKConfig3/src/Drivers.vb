@@ -466,11 +466,10 @@ Public Class Drivers
 #End Region
 #Region "File handling"
     ''' <summary>
-    ''' This requires a backslash in defaultFileName, or Substring throws. Example:
-    ''' "C:\x\Drivers.xml" gives "C:\x".
+    ''' The folder of defaultFileName. Example: "C:\x\Drivers.xml" gives "C:\x".
     ''' </summary>
     Public Function GetPath() As String
-        Return defaultFileName.Substring(0, defaultFileName.LastIndexOf("\"))
+        Return Path.GetDirectoryName(defaultFileName)
     End Function
 
     Public Sub SetCurrentDriverFileName(fileName As String)
