@@ -27,6 +27,20 @@ Module Catalogue
         Return d
     End Function
 
+    ''' <summary>The item at the path of names in a tree of DriverData.</summary>
+    Function Find(items As List(Of DriverData), ParamArray path As String()) As DriverData
+        Dim found As DriverData = Nothing
+        For Each name In path
+            found = items.First(Function(d) d.Name = name)
+            items = found.Children
+        Next
+        Return found
+    End Function
+
+    Function ChildNames(item As DriverData) As String
+        Return String.Join(",", item.Children.Select(Function(d) d.Name))
+    End Function
+
     Function Names(drv As Drivers) As String
         Return String.Join(";", drv.GetSortedVendors().SelectMany(Function(v) v.Devices.SelectMany(Function(d) d.Revisions.OrderBy(Function(r) r.Name).Select(
             Function(r) v.Name & "/" & d.Name & "/" & r.Name & ":" & String.Join(",", r.Commands.Select(Function(c) c.GetName()))))))

@@ -1,18 +1,4 @@
 Public Class DriversTreeTests
-    Private Shared Function Find(dlg As DriversTreeDlg, ParamArray path As String()) As DriverData
-        Dim items = dlg.DriverDataList
-        Dim found As DriverData = Nothing
-        For Each name In path
-            found = items.First(Function(d) d.Name = name)
-            items = found.Children
-        Next
-        Return found
-    End Function
-
-    Private Shared Function Children(item As DriverData) As String
-        Return String.Join(",", item.Children.Select(Function(d) d.Name))
-    End Function
-
     ''' <summary>A catalogue with its folder on disk, as the program has it after loading.</summary>
     Private Shared Function SavedCatalogue() As DriversTreeDlg
         Dim file = NewCatalogue()
@@ -34,17 +20,17 @@ Public Class DriversTreeTests
         DriversGlobals.ShowMessageDialog = Function(text) True
         Dim handler As DriversTreeDlg.ShowDialogEventEventHandler =
             Sub(s, e)
-                dlg.SelectedDriverData = Find(dlg, "Drivers")
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
-                dlg.SelectedDriverData = Find(dlg, "Drivers", "Beta")
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Beta")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Duplicate)
-                dlg.SelectedDriverData = Find(dlg, "Drivers", "Beta")
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Beta")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Edit)
-                dlg.SelectedDriverData = Find(dlg, "Drivers", "Acme")
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Acme")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Delete)
-                dlg.SelectedDriverData = Find(dlg, "Drivers", "Zeta", "S1")
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Zeta", "S1")
                 dlg.SetDialogResultOK()
             End Sub
         AddHandler dlg.ShowDialogEvent, handler
@@ -54,7 +40,7 @@ Public Class DriversTreeTests
             RemoveHandler dlg.ShowDialogEvent, handler
         End Try
         Assert.Equal({"Illegal Vendor name.", "Vendor already exists!"}, Messages)
-        Assert.Equal("Beta-Copy,Gamma,Zeta", Children(Find(dlg, "Drivers")))
+        Assert.Equal("Beta-Copy,Gamma,Zeta", ChildNames(Find(dlg.DriverDataList, "Drivers")))
         Dim drvDir = DriverUtl.GetConfigDriversDrvDir()
         Assert.Equal({"Beta-Copy_S1_A", "Zeta_S1_A"}, System.IO.Directory.GetFiles(drvDir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Drivers.LoadDefault()
@@ -67,7 +53,7 @@ Public Class DriversTreeTests
         DriversGlobals.ShowInputBoxDialog = Function(title, text, avoid) "Omega"
         Dim handler As DriversTreeDlg.ShowDialogEventEventHandler =
             Sub(s, e)
-                dlg.SelectedDriverData = Find(dlg, "Drivers", "Acme")
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Acme")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Edit)
                 dlg.SetDialogResultCancel()
             End Sub
@@ -88,12 +74,12 @@ Public Class DriversTreeTests
         dlg.SetTreeView(view, Nothing, False, DriverLevels.LEVEL_REVISION, True, True)
         Assert.Equal({"Acme", "Beta"}, view.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
         dlg.IsLatestRevisions = False
-        Assert.Equal("B,A", Children(Find(dlg, "Drivers", "Acme", "P1")))
+        Assert.Equal("B,A", ChildNames(Find(dlg.DriverDataList, "Drivers", "Acme", "P1")))
         dlg.DriverFilter = "S1"
-        Assert.Equal({"", "S1"}, Find(dlg, "Drivers").Children.Select(Function(v) Children(v)))
+        Assert.Equal({"", "S1"}, Find(dlg.DriverDataList, "Drivers").Children.Select(Function(v) ChildNames(v)))
         dlg.DriverFilter = Nothing
         dlg.SortDriversByType = True
-        Assert.Equal("Projector", Children(Find(dlg, "Drivers")))
+        Assert.Equal("Projector", ChildNames(Find(dlg.DriverDataList, "Drivers")))
         Assert.True(New DriversTreeDlg().SortDriversByType)
         dlg.SortDriversByType = False
         Assert.False(New DriversTreeDlg().SortDriversByType)

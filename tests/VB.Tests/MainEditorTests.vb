@@ -2,20 +2,6 @@ Imports DriverManager
 Imports WpfKConfigControls.DriverEditorDialogs.MainDriverEditor.Model
 
 Public Class MainEditorTests
-    Private Shared Function Node(editor As MainDriverEditorManager, ParamArray path As String()) As DriverData
-        Dim items = editor.DriverDataList
-        Dim found As DriverData = Nothing
-        For Each name In path
-            found = items.First(Function(d) d.Name = name)
-            items = found.Children
-        Next
-        Return found
-    End Function
-
-    Private Shared Function Names(item As DriverData) As String
-        Return String.Join(",", item.Children.Select(Function(d) d.Name))
-    End Function
-
     ''' <summary>A saved catalogue with one revision, open in the editor as the program opens it.</summary>
     Private Shared Function OpenEditor() As MainDriverEditorManager
         Dim file = NewCatalogue()
@@ -38,31 +24,31 @@ Public Class MainEditorTests
     <Fact>
     Public Sub EditorChangesTheRevisionAndSavesOrCancels()
         Dim editor = OpenEditor()
-        Assert.Equal("Power_On,Power_Off", Names(Node(editor, "Serial", "Power")))
-        Assert.Equal("Lamp_Reset,Freeze", Names(Node(editor, "Serial", "Device-Specific")))
-        Assert.Equal("Power_Status,Lamp_Hours", Names(Node(editor, "Queries", "Shared")))
+        Assert.Equal("Power_On,Power_Off", ChildNames(Find(editor.DriverDataList, "Serial", "Power")))
+        Assert.Equal("Lamp_Reset,Freeze", ChildNames(Find(editor.DriverDataList, "Serial", "Device-Specific")))
+        Assert.Equal("Power_Status,Lamp_Hours", ChildNames(Find(editor.DriverDataList, "Queries", "Shared")))
         Dim view As IMainDriverEditorModel = editor
         Dim answers As New Queue(Of String)({"Aspect_Wide", "Freeze"})
         DriversGlobals.ShowInputBoxDialog = Function(title, text, avoid) answers.Dequeue()
         DriversGlobals.GetDialogMessageResult = Function(title, text) True
 
         ' Add, refuse a name that exists, duplicate, move, delete.
-        editor.SelectedDriverData = Node(editor, "Serial", "Device-Specific")
+        editor.SelectedDriverData = Find(editor.DriverDataList, "Serial", "Device-Specific")
         view.AddCommand()
         view.AddCommand()
-        Assert.Equal("Lamp_Reset,Freeze,Aspect_Wide", Names(Node(editor, "Serial", "Device-Specific")))
+        Assert.Equal("Lamp_Reset,Freeze,Aspect_Wide", ChildNames(Find(editor.DriverDataList, "Serial", "Device-Specific")))
         Assert.Single(Messages)
-        editor.SelectedDriverData = Node(editor, "Serial", "Device-Specific", "Lamp_Reset")
+        editor.SelectedDriverData = Find(editor.DriverDataList, "Serial", "Device-Specific", "Lamp_Reset")
         view.DuplicateCommand()
-        editor.SelectedDriverData = Node(editor, "Serial", "Device-Specific", "Aspect_Wide")
+        editor.SelectedDriverData = Find(editor.DriverDataList, "Serial", "Device-Specific", "Aspect_Wide")
         view.UpCommand()
-        Assert.Equal("Lamp_Reset,Aspect_Wide,Freeze", String.Join(",", Names(Node(editor, "Serial", "Device-Specific")).Split(","c).Where(Function(n) Not n.StartsWith("Lamp_Reset_"))))
-        editor.SelectedDriverData = Node(editor, "Serial", "Device-Specific", "Freeze")
+        Assert.Equal("Lamp_Reset,Aspect_Wide,Freeze", String.Join(",", ChildNames(Find(editor.DriverDataList, "Serial", "Device-Specific")).Split(","c).Where(Function(n) Not n.StartsWith("Lamp_Reset_"))))
+        editor.SelectedDriverData = Find(editor.DriverDataList, "Serial", "Device-Specific", "Freeze")
         view.DeleteCommand()
-        Assert.DoesNotContain("Freeze", Names(Node(editor, "Serial", "Device-Specific")))
+        Assert.DoesNotContain("Freeze", ChildNames(Find(editor.DriverDataList, "Serial", "Device-Specific")))
 
         ' Syntax and name of the selected command.
-        editor.SelectedDriverData = Node(editor, "Serial", "Device-Specific", "Aspect_Wide")
+        editor.SelectedDriverData = Find(editor.DriverDataList, "Serial", "Device-Specific", "Aspect_Wide")
         Dim info = editor.CommandInfoModel
         info.CommandSyntax = """ASPECT 1"",0xZZ"
         Assert.Equal(CommandSyntaxState.FORMAT_ERROR, info.CommandSyntaxCurrentState)
@@ -95,7 +81,7 @@ Public Class MainEditorTests
         ' A change that is cancelled is gone after the reload.
         editor.SetDrivers(Drivers.GetInstance())
         editor.Initialize()
-        editor.SelectedDriverData = Node(editor, "Serial", "Device-Specific")
+        editor.SelectedDriverData = Find(editor.DriverDataList, "Serial", "Device-Specific")
         answers.Enqueue("Zoom")
         view.AddCommand()
         Assert.NotNull(Revision().GetCommandByName("Zoom", False, False))
@@ -114,7 +100,7 @@ Public Class MainEditorTests
         Dim drvFile = Path.Combine(dir, "Acme_P1_A.drv")
         Drivers.GetInstance().Vendors.Clear()
         Assert.True(Drivers.GetInstance().AddDriverFromFile(drvFile))
-        Assert.Equal("Acme/P1/A:Power_On,Lamp_Reset,Freeze", Catalogue.Names(Drivers.GetInstance()))
+        Assert.Equal("Acme/P1/A:Power_On,Lamp_Reset,Freeze", Names(Drivers.GetInstance()))
         Dim pdf = System.IO.File.ReadAllBytes(Path.Combine(dir, "Acme_P1_A.pdf"))
         Assert.Equal("%PDF", System.Text.Encoding.ASCII.GetString(pdf, 0, 4))
         DriversGlobals.ShowSaveFileDialog = Function(folder, title, ext, filter) Nothing
@@ -150,7 +136,7 @@ Public Class MainEditorTests
         DriversGlobals.GetDialogMessageResult = Function(title, text) True
         DriverViewUtl.GetConnectionDialog = Function(current) New KComm.Connections.ConnectionTCP(New Net.IPEndPoint(Net.IPAddress.Loopback, device.Port))
         Try
-            editor.SelectedDriverData = Node(editor, "IR", "Power", "Power_On")
+            editor.SelectedDriverData = Find(editor.DriverDataList, "IR", "Power", "Power_On")
             ReadIR(editor)
             Dim command = Revision().GetCommandByName("Power_On", True, False)
             Assert.Equal("ABC,", System.Text.Encoding.ASCII.GetString(command.Bytes))
@@ -190,7 +176,7 @@ Public Class MainEditorTests
             End Function
         Try
             view.EditCommand()
-            Assert.Equal("Power_On,Power_Off,Standby", Names(Node(editor, "Serial", "Power")))
+            Assert.Equal("Power_On,Power_Off,Standby", ChildNames(Find(editor.DriverDataList, "Serial", "Power")))
             editor.CommandInfoModel.EditDriverParamSet()
             Assert.Equal({"Vol"}, Revision().ParamSet.DriverParamList.Select(Function(p) p.Name))
             Assert.Equal({"Vol"}, editor.CommandInfoModel.ParamList)
