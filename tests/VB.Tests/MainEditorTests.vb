@@ -54,6 +54,10 @@ Public Class MainEditorTests
         Assert.Equal(CommandSyntaxState.FORMAT_ERROR, info.CommandSyntaxCurrentState)
         info.CommandSyntax = """ASPECT 1"",0x0D"
         Assert.Equal(CommandSyntaxState.SUCCESS_FORMAT, info.CommandSyntaxCurrentState)
+        info.CommandSyntax = """ASPECT "",[prm:Mode],0x0D"
+        Assert.Equal(CommandSyntaxState.SUCCESS_FORMAT, info.CommandSyntaxCurrentState)
+        Assert.Equal({True, False, False}, {info.ValidationFunc("0x01,[prm:Mode]"), info.ValidationFunc("0x01,[prm:Mode],0xZZ"), info.ValidationFunc("")})
+        info.CommandSyntax = """ASPECT 1"",0x0D"
         info.CommandName = "Aspect Wide"
         info.SetCommand()
         Assert.Null(Revision().GetCommandByName("Aspect_Wide", False, False).Bytes)
