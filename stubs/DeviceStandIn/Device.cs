@@ -97,7 +97,9 @@ namespace DeviceStandIn
                 string name = line.TrimEnd('?').Trim();
                 string value;
                 lock (values)
-                    yield return name + "=" + (values.TryGetValue(name, out value) ? value : "0");
+                    if (!values.TryGetValue(name, out value))
+                        value = "0";
+                yield return name + "=" + value;
                 yield break;
             }
             int space = line.IndexOf(' ');
