@@ -41,7 +41,7 @@ namespace KPacketModel
                 packetCreator.crcs[i] = packetCreator.getFileCrc(packetCreator.files[i], ref size);
                 packetCreator.sizes[i] = size.ToString();
                 packetCreator.types[i] = kPacketReader.getFileType(packetCreator.files[i]);
-                if (packetCreator.types[i] == null || !packetCreator.isValidType(packetCreator.types[i]))
+                if (packetCreator.types[i] == null)
                 {
                     Console.WriteLine("- File type not supported: " + name);
                     Console.WriteLine("The script file is not correct, or parameters are missing.");
