@@ -18,6 +18,13 @@ Module Catalogue
         Return Drivers.DriversFileName
     End Function
 
+    ''' <summary>Saves the catalogue and loads it back through its folder, as the program does on its next start.</summary>
+    Sub SaveAndLoad(file As String)
+        Drivers.Save(file)
+        Directory.Delete(DriverUtl.GetConfigDriversDir(), True)
+        Drivers.LoadDefault()
+    End Sub
+
     Function Driver(vendor As String, device As String, revision As String, ParamArray commands As String()) As DriverFile
         Dim d As New DriverFile With {.Vendor = vendor, .Device = device, .Revision = revision, .RevisionDate = New Date(2024, 5, 1),
             .DeviceType = "Projector", .Commands = New List(Of Command), .Queries = New List(Of Query)}

@@ -6,9 +6,7 @@ Public Class DriversTreeTests
         drv.AddVendor(Driver("Acme", "P1", "A", "Power On"))
         drv.AddVendor(Driver("Acme", "P1", "B", "Power On"))
         drv.AddVendor(Driver("Beta", "S1", "A", "Play"))
-        Drivers.Save(file)
-        System.IO.Directory.Delete(DriverUtl.GetConfigDriversDir(), True)
-        Drivers.LoadDefault()
+        SaveAndLoad(file)
         Return Drivers.DriversTreeDlg
     End Function
 
@@ -112,9 +110,7 @@ Public Class DriversTreeTests
         drv.AddVendor(Driver("Acme", "P1", "A", "Power On"))
         drv.AddVendor(Driver("Beta", "S1", "A", "Play"))
         drv.AddVendor(Driver("Beta", "S1", "B", "Play", "Stop"))
-        Drivers.Save(serverFile)
-        System.IO.Directory.Delete(DriverUtl.GetConfigDriversDir(), True)
-        Drivers.LoadDefault()
+        SaveAndLoad(serverFile)
         Dim server = DriverUtl.GetConfigDriversDir()
         For Each f In System.IO.Directory.GetFiles(DriverUtl.GetConfigDriversDrvDir())
             System.IO.File.Copy(f, Path.Combine(server, Path.GetFileName(f)))

@@ -26,9 +26,7 @@ Public Class TableQueryEditorTests
         rows(1).CommandData = """VOL 5"",0x0D"
         rows(1).Level = 2
         table.ApplyCommand()
-        Drivers.Save(file)
-        Drivers.LoadDefault()
-        Drivers.LoadDefault()
+        SaveAndLoad(file)
         Dim loaded = New DriverTreeNode("Acme", "P1", "A").GetRevision().GetTableCommands("Volume_Level", True)
         Assert.Equal({"Volume_Level_0", "Volume_Level_1", "Volume_Level_2"}, loaded.Select(Function(c) c.GetName()))
         Assert.Equal("VOL 5" & vbCr, System.Text.Encoding.ASCII.GetString(loaded(1).Bytes))
