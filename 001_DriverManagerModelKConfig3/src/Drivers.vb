@@ -706,6 +706,8 @@ Public Class Drivers
 
                 revision.Queries = tmpDriver.Queries
                 revision.Commands = tmpDriver.Commands
+                revision.DefaultPowerOnCommand = revision.Commands.Find(Function(c) c.Description = tmpDriver.PowerOn)
+                revision.DefaultPowerOffCommand = revision.Commands.Find(Function(c) c.Description = tmpDriver.PowerOff)
                 If revision.Commands IsNot Nothing AndAlso revision.Commands.Count > 0 Then
                     ' Parsed commands carry no vendor, device or revision, so they are tagged
                     ' here.

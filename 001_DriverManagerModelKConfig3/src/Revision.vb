@@ -102,6 +102,8 @@ Public Class Revision
         IsKTouch = data.IsKTouch
 
         AddCommands(data)
+        DefaultPowerOnCommand = Commands.Find(Function(c) c.Description = data.PowerOn)
+        DefaultPowerOffCommand = Commands.Find(Function(c) c.Description = data.PowerOff)
         ParamSet = data.ParamSet
     End Sub
 

@@ -65,7 +65,7 @@ Public Class Encryption
     Public Shared Function LoadFile(fileName As String) As MemoryStream
         Dim ms As New MemoryStream()
 
-        If Not Encryption.LoadFile(fileName, "KRAMERRCDRV", ms) Then
+        If Not Encryption.LoadFile(fileName, "DRIVER_FILE_KEY_PLACEHOLDER", ms) Then
             ms = New MemoryStream()
             If Not Encryption.LoadFile(fileName, "", ms, True) Then
                 ms = Nothing

@@ -18,6 +18,9 @@ Public Class CatalogueTests
         prm.PossibleInterval.MaxVal = 50
         Revision(drv, "Acme", "P1", "A").ParamSet = New DriverParamSet()
         Revision(drv, "Acme", "P1", "A").ParamSet.DriverParamList.Add(prm)
+        Dim ir As New Command("Power_On", New Byte() {&H49, &H52, &H1, &HFF}, True)
+        Revision(drv, "Acme", "P2", "B").Commands.Add(ir)
+        Revision(drv, "Acme", "P2", "B").DefaultPowerOnCommand = ir
         Drivers.Save(file)
 
         ' No folder yet: built from the single-file catalogue.
@@ -27,7 +30,12 @@ Public Class CatalogueTests
         ' Folder present: structure only, the rest from the driver files on demand.
         Assert.False(Drivers.LoadDefault())
         drv = Drivers.GetInstance()
-        Assert.Equal("Acme/P1/A:Power On,Power Off;Acme/P2/B:Mute;Beta/S1/A:Play", Names(drv))
+        Assert.Equal("Acme/P1/A:Power On,Power Off;Acme/P2/B:Mute,Power_On;Beta/S1/A:Play", Names(drv))
+        ' The IR command keeps its name and bytes, and stays the default power-on command.
+        Dim powerOn = Revision(drv, "Acme", "P2", "B").DefaultPowerOnCommand
+        Assert.Equal({&H49, &H52, &H1, &HFF}, powerOn.Bytes.Select(Function(b) CInt(b)))
+        Assert.True(powerOn.IsIR)
+        Assert.Same(Revision(drv, "Acme", "P2", "B").Commands(1), powerOn)
         Dim rev = Revision(drv, "Acme", "P1", "A")
         Assert.Equal("Power_Status", rev.Queries.Single().QueryName)
         Assert.Equal(50.0, rev.ParamSet.DriverParamList.Single().PossibleInterval.MaxVal)
@@ -62,6 +70,7 @@ Public Class CatalogueTests
         Dim drv = Drivers.GetInstance()
         drv.AddVendor(Driver("Acme", "P1", "A", "Power On", "Power Off"))
         Dim rev = Revision(drv, "Acme", "P1", "A")
+        rev.DefaultPowerOnCommand = rev.Commands(0)
         Dim drvFile = Path.Combine(Path.GetDirectoryName(file), "acme.drv")
         Assert.True(drv.WriteDriverFile(drvFile, "Acme", "P1", rev, Nothing))
         Return drvFile
@@ -102,6 +111,7 @@ Public Class CatalogueTests
         Dim drv = Drivers.GetInstance()
         Assert.True(drv.AddDriverFromFile(other))
         Assert.Equal("Acme/P1/A:Power On,Power Off", Names(drv))
+        Assert.Equal("Power On", Revision(drv, "Acme", "P1", "A").DefaultPowerOnCommand.Description)
         Assert.True(System.IO.File.Exists(Path.Combine(DriverUtl.GetConfigDriversDrvDir(), "Acme_P1_A")))
 
         Dim bad = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
