@@ -1187,9 +1187,8 @@ Public Class DriversTreeDlg
                     _selectedDriver = New DriverTreeNode(fSelectedTreeNode.FullPath.Substring(fSelectedTreeNode.FullPath.IndexOf("\") + 1))
 
                     For Each fDevice In _selectedDriver.GetVendor().GetDevices()
-                        ' Device names are compared case-sensitively here, while vendor names are
-                        ' compared with ToUpper in AddVendor.
-                        If fDevice.GetName().Equals(fDeviceName) Then
+                        ' Device names are compared ignoring case, as vendor names are in AddVendor.
+                        If fDevice.GetName().ToUpper().Equals(fDeviceName.ToUpper()) Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then
                                 DriversGlobals.ShowMessage.Invoke("Device already exists!", String.Empty)
                             End If
@@ -1199,10 +1198,6 @@ Public Class DriversTreeDlg
 
                     Dim fDriverFile As New DriverFile()
                     fDriverFile.Device = fDeviceName
-                    ' New devices start with the type "Generic" and an initial revision "A" dated
-                    ' today. The tree build reads a latest revision and a device type from every
-                    ' device.
-                    fDriverFile.DeviceType = "Generic"
                     _selectedDriver.GetVendor().AddDevice(fDriverFile)
 
                     ' strDevice must be set before GetDevice is called, so that the new revision
@@ -1211,6 +1206,10 @@ Public Class DriversTreeDlg
 
                     fDriverFile = New DriverFile()
 
+                    ' New devices start with the type "Generic" and an initial revision "A" dated
+                    ' today. The tree build reads a latest revision and a device type from every
+                    ' device.
+                    fDriverFile.DeviceType = "Generic"
                     fDriverFile.Revision = "A"
                     fDriverFile.RevisionDate = Today()
                     _selectedDriver.GetDevice().AddRevision(fDriverFile)
@@ -1255,8 +1254,8 @@ Public Class DriversTreeDlg
                     _selectedDriver = New DriverTreeNode(fSelectedTreeNode.FullPath.Substring(fSelectedTreeNode.FullPath.IndexOf("\") + 1))
 
                     For Each fRevision In _selectedDriver.GetDevice().GetRevisions()
-                        ' Revision names are compared case-sensitively.
-                        If fRevision.GetName().Equals(fRevisionName) Then
+                        ' Revision names are compared ignoring case, as AddRevision matches them.
+                        If fRevision.GetName().ToUpper().Equals(fRevisionName.ToUpper()) Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then
                                 DriversGlobals.ShowMessage.Invoke("Revision already exists!", String.Empty)
                             End If
@@ -1267,6 +1266,8 @@ Public Class DriversTreeDlg
                     Dim fDriverFile As New DriverFile()
                     fDriverFile.Revision = fRevisionName
                     fDriverFile.RevisionDate = Today()
+                    ' A new revision keeps the type of the device's latest revision.
+                    fDriverFile.DeviceType = _selectedDriver.GetDevice().GetLatestRevision()?.DeviceType
                     _selectedDriver.GetDevice().AddRevision(fDriverFile)
 
                     DriverUtl.WriteVendorInDriverDir(_selectedDriver.GetVendor(), DriverUtl.GetConfigDriversDrvDir())
@@ -1410,6 +1411,7 @@ Public Class DriversTreeDlg
                         Dim fVendorOld = fVendor.Clone()
 
                         fVendor.SetName(fVendorName)
+                        fVendor.Devices.ForEach(Sub(d) d.Revisions.ForEach(Sub(r) r.SetVendorAndDeviceName(fVendorName, d.Name)))
 
                         ' The returned change records are archived and kept for rollback until
                         ' SaveChanges or CancelChanges runs.
@@ -1472,6 +1474,7 @@ Public Class DriversTreeDlg
                         Dim fDeviceOld = fDevice.Clone()
 
                         fDevice.SetName(fDeviceName)
+                        fDevice.Revisions.ForEach(Sub(r) r.SetVendorAndDeviceName(fVendor.Name, fDeviceName))
 
                         Dim fDriverFileChangeDataList = DriverUtl.RenameDeviceInDriverDir(fVendor, fDeviceOld, fDevice, DriverUtl.GetConfigDriversDrvDir())
 

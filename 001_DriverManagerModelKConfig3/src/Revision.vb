@@ -118,6 +118,7 @@ Public Class Revision
         clonedRevision.CreationDate = CreationDate
         clonedRevision.SerialSettings = SerialSettings
         clonedRevision.EthernetSettings = EthernetSettings
+        clonedRevision.DeviceType = DeviceType
         clonedRevision.DefaultPowerOnCommand = DefaultPowerOnCommand
         clonedRevision.DefaultPowerOffCommand = DefaultPowerOffCommand
         Try

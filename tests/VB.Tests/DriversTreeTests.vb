@@ -46,6 +46,41 @@ Public Class DriversTreeTests
     End Sub
 
     <Fact>
+    Public Sub NewCopiedAndRenamedRevisionsKeepTheirTypeAndCommands()
+        Dim dlg = SavedCatalogue()
+        Dim answers As New Queue(Of String)({"P2", "p1", "b", "S2", "B"})
+        DriversGlobals.ShowInputBoxDialog = Function(title, text, avoid) answers.Dequeue()
+        Dim handler As DriversTreeDlg.ShowDialogEventEventHandler =
+            Sub(s, e)
+                dlg.IsLatestRevisions = False
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Acme")
+                dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
+                dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Acme", "P1")
+                dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Acme", "P1", "B")
+                dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Duplicate)
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Beta", "S1")
+                dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Edit)
+                dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Beta", "S2")
+                dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
+                dlg.SetDialogResultOK()
+            End Sub
+        AddHandler dlg.ShowDialogEvent, handler
+        Try
+            dlg.ShowDialog(Nothing, False, DriverLevels.LEVEL_REVISION, True, True, True)
+        Finally
+            RemoveHandler dlg.ShowDialogEvent, handler
+        End Try
+        Assert.Equal({"Device already exists!", "Revision already exists!"}, Messages)
+        Assert.Equal({"Projector", "Projector", "Generic", "Projector"},
+                     {"P1\A", "P1\B-Copy", "P2\A", "P1\B"}.Select(Function(p) New DriverTreeNode("Acme\" & p).GetRevision().DeviceType))
+        Assert.Equal("Projector", New DriverTreeNode("Beta", "S2", "B").GetRevision().DeviceType)
+        Drivers.LoadDefault()
+        Assert.Equal("Acme/P1/A:Power On;Acme/P1/B:Power On;Acme/P1/B-Copy:Power On;Acme/P2/A:;Beta/S2/A:Play;Beta/S2/B:", Names(Drivers.GetInstance()))
+    End Sub
+
+    <Fact>
     Public Sub CancelRestoresTheCatalogue()
         Dim dlg = SavedCatalogue()
         DriversGlobals.ShowInputBoxDialog = Function(title, text, avoid) "Omega"
