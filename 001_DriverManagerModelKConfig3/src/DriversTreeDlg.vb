@@ -1198,6 +1198,10 @@ Public Class DriversTreeDlg
 
                     Dim fDriverFile As New DriverFile()
                     fDriverFile.Device = fDeviceName
+                    ' New devices start with the type "Generic" and an initial revision "A" dated
+                    ' today. The tree build reads a latest revision and a device type from every
+                    ' device.
+                    fDriverFile.DeviceType = "Generic"
                     _selectedDriver.GetVendor().AddDevice(fDriverFile)
 
                     ' strDevice must be set before GetDevice is called, so that the new revision
@@ -1206,9 +1210,6 @@ Public Class DriversTreeDlg
 
                     fDriverFile = New DriverFile()
 
-                    ' New devices start with the type "Generic" and an initial revision "A" dated
-                    ' today. The tree build reads a latest revision and a device type from every
-                    ' device.
                     fDriverFile.DeviceType = "Generic"
                     fDriverFile.Revision = "A"
                     fDriverFile.RevisionDate = Today()
