@@ -82,9 +82,8 @@ Public Class Scheduling
     For Each sct As ScheduleTrigger In _scheduleTriggers
       cmbxActiveMacro.Items.Add(sct)
       If _activeTrigger IsNot Nothing Then
-        ' Matches by substring, and the loop keeps going, so the last trigger whose name contains
-        ' the active trigger's name ends up selected.
-        If sct.MacroName.Contains(_activeTrigger.MacroName) Then
+        ' The trigger whose name equals the active trigger's name is selected.
+        If sct.MacroName.Equals(_activeTrigger.MacroName) Then
           cmbxActiveMacro.SelectedItem = sct
         End If
       End If
@@ -138,8 +137,8 @@ Public Class Scheduling
     curScheduleTask.ActiveMacro = DirectCast(cmbxActiveMacro.SelectedItem, ScheduleTrigger)
     curScheduleTask.TaskHour = tempDate.TimeOfDay.Hours
     curScheduleTask.TaskMinutes = tempDate.TimeOfDay.Minutes
-    ' Stays Nothing until a day box first changes. Unchecking every box leaves an empty list,
-    ' which passes the check below.
+    ' Stays Nothing until a day box first changes. Unchecking every box leaves an empty list;
+    ' the check below refuses both.
     curScheduleTask.DaysOfTheWeek = _dayOfTheWeekTemp
     curScheduleTask.Description = txtDesc.Text
 
@@ -147,7 +146,7 @@ Public Class Scheduling
       _scheduleTaskList = New List(Of ScheduleTask)
     End If
 
-    If _dayOfTheWeekTemp Is Nothing Then
+    If _dayOfTheWeekTemp Is Nothing OrElse _dayOfTheWeekTemp.Count = 0 Then
       KMain.MessageDialog.ShowDialog(Me, "Please enter the day of the week for this task.", False)
     Else
       Dim tempListViewItem As New ListViewItem(curScheduleTask.ActiveMacro.Description)
@@ -267,7 +266,7 @@ Public Class Scheduling
           Dim st As ScheduleTrigger = CType(ba, ScheduleTrigger)
           st.Schedules.Clear()
           For Each _scheduleTask As ScheduleTask In _scheduleTaskList
-            ' Exact name match here, unlike the substring match used when loading.
+            ' Exact name match, as used when loading.
             If _scheduleTask.ActiveMacro.MacroName.Equals(st.MacroName) Then
               st.Schedules.Add(_scheduleTask)
             End If
@@ -298,7 +297,7 @@ Public Class Scheduling
         ' into this task. CheckedDaysOfTheWeek clears every box first, so the task briefly holds a
         ' shorter day list before it is rebuilt.
         Dim st As ScheduleTask = DirectCast(lstviewST.SelectedItems.Item(0).Tag, ScheduleTask)
-        cmbxActiveMacro.FindStringExact(st.ActiveMacro.Description)
+        cmbxActiveMacro.SelectedIndex = cmbxActiveMacro.FindStringExact(st.ActiveMacro.Description)
         txtDesc.Text = st.Description
         ' Keeps the picker's current date so only the time of day changes; seconds are set to
         ' zero.

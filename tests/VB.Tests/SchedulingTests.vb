@@ -65,6 +65,43 @@ Public Class SchedulingTests
     End Sub
 
     <Fact>
+    Public Sub TriggerBoxFollowsTheTaskAndATaskNeedsADay()
+        Dim mc As New MasterController()
+        Dim morning As New ScheduleTrigger With {.MacroName = "MorningOn", .Description = "Morning On"}
+        morning.Schedules.Add(New ScheduleTask With {.ActiveMacro = morning, .TaskHour = 7, .TaskMinutes = 30,
+            .DaysOfTheWeek = New List(Of DayOfWeek) From {DayOfWeek.Monday}, .Description = "Wake up"})
+        Dim night As New ScheduleTrigger With {.MacroName = "Night", .Description = "Night"}
+        Dim nightOff As New ScheduleTrigger With {.MacroName = "NightOff", .Description = "Night Off"}
+        mc.Triggers.Triggers.AddRange({morning, night, nightOff})
+        Dim preselected As Object = Nothing, shown As Object = Nothing
+        Dim messages = Show(New Scheduling(), mc, night,
+            Sub(f)
+                Dim add = Control(Of Button)(f, "btnAdd"), combo = Control(Of ComboBox)(f, "cmbxActiveMacro")
+                ' Opened for "Night": that trigger is preselected, not "NightOff".
+                preselected = combo.SelectedItem
+                ' A day ticked and unticked leaves no day: refused.
+                Control(Of CheckBox)(f, "chbxMon").Checked = True
+                Control(Of CheckBox)(f, "chbxMon").Checked = False
+                add.PerformClick()
+                Control(Of CheckBox)(f, "chbxTue").Checked = True
+                add.PerformClick()
+                ' Edit mode selects the first task: the box moves to its trigger, and choosing
+                ' "Night" moves the task there.
+                Control(Of Button)(f, "btnEdit").PerformClick()
+                shown = combo.SelectedItem
+                combo.SelectedItem = night
+                Control(Of Button)(f, "btnApplay").PerformClick()
+                Control(Of Button)(f, "btnClose").PerformClick()
+            End Sub)
+        Assert.Equal({"Please enter the day of the week for this task."}, messages)
+        Assert.Same(night, preselected)
+        Assert.Same(morning, shown)
+        Assert.Empty(morning.Schedules)
+        Assert.Equal({"Wake up", ""}, night.Schedules.Select(Function(t) t.Description))
+        Assert.Empty(nightOff.Schedules)
+    End Sub
+
+    <Fact>
     Public Sub NoControllerOrNoScheduledTrigger()
         Dim startup As New BasicTrigger With {.Type = TriggerType.Startup}
         Assert.Equal(DialogResult.Abort, New Scheduling().ShowDialog(Nothing, startup))
