@@ -521,11 +521,8 @@ namespace KPacketModel
                         SetFenvitixAdvancedParamSet(isWaitAndHandshakeAfterUploading);
 
                         CreateXml();
-                        // The zip result is not checked. isSuccess becomes true once the calls
-                        // return without throwing.
-                        createZipFile();
-
-                        isSuccess = true;
+                        // The result is the zip's: false when the package could not be written.
+                        isSuccess = createZipFile();
                     }
                 }
             }

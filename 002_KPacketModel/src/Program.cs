@@ -39,6 +39,12 @@ namespace KPacketModel
                     : name.Contains("\\") ? name.Substring(name.LastIndexOf('\\') + 1) : Path.GetFileName(name);
                 long size = 0;
                 packetCreator.crcs[i] = packetCreator.getFileCrc(packetCreator.files[i], ref size);
+                if (packetCreator.crcs[i] == null)
+                {
+                    Console.WriteLine("- File not found: " + name);
+                    Console.WriteLine("The script file is not correct, or parameters are missing.");
+                    return 1;
+                }
                 packetCreator.sizes[i] = size.ToString();
                 packetCreator.types[i] = kPacketReader.getFileType(packetCreator.files[i]);
                 if (packetCreator.types[i] == null)

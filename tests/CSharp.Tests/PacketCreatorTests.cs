@@ -136,13 +136,21 @@ namespace CSharp.Tests
         }
 
         [Theory]
-        [InlineData("missing.fw")]
+        [InlineData("sub/gone.fw")]
         [InlineData("script.xml")]
         public void IncorrectScriptMakesNoPacket(string file)
         {
             Assert.Equal(1, Program.Main(new[] { Script("main.fw", file) }));
             Assert.Contains("The script file is not correct, or parameters are missing.", output.ToString());
             Assert.False(File.Exists(Path.Combine(dir, "out", "fw.kpt")));
+        }
+
+        [Fact]
+        public void FolderPacketThatCannotBeWrittenReportsFailure()
+        {
+            var dst = Path.Combine(dir, "no-such-folder", "new.kpt");
+            Assert.False(packetCreator.CreateFenvitixKpt("FX-1", Path.Combine(dir, "sub"), dst));
+            Assert.False(File.Exists(dst));
         }
     }
 }
