@@ -108,7 +108,7 @@ Public Class DriversWebLoadUtl
                                       Next
                                       ' If no getter answered, ServerDrivers is Nothing, the
                                       ' tree holds only the root, and the status becomes
-                                      ' DowloadingError.
+                                      ' DownloadingFailed.
                                       ServerDrivers = If(confDriverStream IsNot Nothing, DriverUtl.LoadConfigDriversStruct(confDriverStream), Nothing)
 
                                       Me.PopulateDriverDataList(ServerDrivers)

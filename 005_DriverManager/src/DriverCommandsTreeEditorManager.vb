@@ -216,11 +216,11 @@ Public Class DriverCommandsTreeEditorManager
                 Case CommandTreeActionType.Add
                     Dim name = DriverManagerModel.KConfig3.DriversGlobals.ShowInputBoxDialog("Add Command Group", String.Empty, String.Empty)
                     If name Is Nothing Then Exit Sub
-                    ' The error is shown when no device type is selected, when AddGroup returns
-                    ' False, or when the name equals "non-shared" or Utl.DEVICE_SPECIFIC, ignoring
-                    ' case.
-                    If Not (DeviceEditorPanelModel.SelectedItem IsNot Nothing AndAlso _xml.AddGroup(name, DeviceEditorPanelModel.SelectedItem.Text) AndAlso name.ToLower <> "non-shared") OrElse
-                        name.ToLower = Utl.DEVICE_SPECIFIC.ToLower Then
+                    ' The error is shown when no device type is selected, when the name equals
+                    ' "non-shared" or Utl.DEVICE_SPECIFIC, ignoring case, or when AddGroup returns
+                    ' False. AddGroup runs last, so a refused name is never added.
+                    If Not (DeviceEditorPanelModel.SelectedItem IsNot Nothing AndAlso name.ToLower <> "non-shared" AndAlso
+                        name.ToLower <> Utl.DEVICE_SPECIFIC.ToLower AndAlso _xml.AddGroup(name, DeviceEditorPanelModel.SelectedItem.Text)) Then
                         DriverManagerModel.KConfig3.DriversGlobals.ShowMessage?.Invoke("Command Group Error", "'" & name & "' is illegal Command Group name.")
                         Exit Sub
                     End If

@@ -44,17 +44,18 @@ Public Module DriverViewUtl
     End Function
 
     ''' <summary>
-    ''' A command name may hold no symbol that DriverCommandNameUtl replaces and, when limited, no more
-    ''' than MAX_COMMAND_NAME_LENGTH characters; a name that breaks a rule is reported.
+    ''' The code's rule for a command name (as DriversGlobals.ValidateCommandName of the editor has it):
+    ''' letters, digits and underscore only and, when limited, no more than MAX_COMMAND_NAME_LENGTH
+    ''' characters; a name that breaks a rule is reported. An empty name is left to the caller.
     ''' </summary>
     Public Function ValidateCommandName(ByVal commandName As String, ByVal limitLength As Boolean) As Boolean
         If String.IsNullOrEmpty(commandName) Then Return True
-        If commandName <> DriverCommandNameUtl.ReplacedNonvalidSymbolsInCommanName(commandName) Then
-            DriversGlobals.ShowMessage?.Invoke("Command Name Error", "Command name may not contain spaces.")
+        If limitLength AndAlso commandName.Length > DriversGlobals.MAX_COMMAND_NAME_LENGTH Then
+            DriversGlobals.ShowMessage?.Invoke("Command Name Error", "Name cannot exceed " & DriversGlobals.MAX_COMMAND_NAME_LENGTH & " chars.")
             Return False
         End If
-        If limitLength AndAlso commandName.Length > DriversGlobals.MAX_COMMAND_NAME_LENGTH Then
-            DriversGlobals.ShowMessage?.Invoke("Command Name Error", "Command name may not be longer than " & DriversGlobals.MAX_COMMAND_NAME_LENGTH & " characters.")
+        If Not Text.RegularExpressions.Regex.IsMatch(commandName, "^[a-zA-Z0-9_]+$") Then
+            DriversGlobals.ShowMessage?.Invoke("Command Name Error", "Name can only contain Alpha Numeric and Underscore chars.")
             Return False
         End If
         Return True

@@ -61,7 +61,10 @@ Public Class DriverEditorTests
         editor.CommandsEditorPanelModel.SelectedItem = editor.CommandsEditorPanelModel.Items(0)
         editor.CommandsAction(CommandTreeActionType.Delete)
         answers.Enqueue("Volume") : editor.GroupAction(CommandTreeActionType.Rename)
-        Assert.Equal({"Command Name Error Illegal Command Name.", "Command Group Error Illegal Command Group name."}, Messages)
+        ' A reserved group name is refused and not added.
+        answers.Enqueue("device-specific") : editor.GroupAction(CommandTreeActionType.Add)
+        Assert.Equal({"Command Name Error Illegal Command Name.", "Command Group Error Illegal Command Group name.",
+                      "Command Group Error 'device-specific' is illegal Command Group name."}, Messages)
         ' Unticking a group takes it out of the device type.
         editor.DeviceEditorPanelModel.SelectedItem = editor.DeviceEditorPanelModel.Items(1)
         editor.GroupEditorPanelModel.Items.First(Function(i) i.Text = "Volume").IsChecked = False

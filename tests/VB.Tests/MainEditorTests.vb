@@ -59,6 +59,9 @@ Public Class MainEditorTests
         info.CommandName = "Aspect Wide"
         info.SetCommand()
         Assert.Null(Revision().GetCommandByName("Aspect_Wide", False, False).Bytes)
+        Assert.False(DriverViewUtl.ValidateCommandName("Aspect_Wide_Long", True))
+        Assert.Equal({"Command Name Error Name can only contain Alpha Numeric and Underscore chars.",
+                      "Command Name Error Name cannot exceed 15 chars."}, Messages.Skip(1))
         info.CommandName = "Aspect_Wide"
         info.SetCommand()
         Assert.Equal("ASPECT 1" & vbCr, System.Text.Encoding.ASCII.GetString(Revision().GetCommandByName("Aspect_Wide", False, False).Bytes))
