@@ -22,12 +22,18 @@ Public Class SchedulingTests
         Return messages
     End Function
 
-    <Fact>
-    Public Sub TasksAreAddedEditedDeletedAndWrittenBackOnClose()
-        Dim mc As New MasterController()
+    ''' <summary>Trigger "Morning On" with its task "Wake up", 07:30 on Monday.</summary>
+    Private Shared Function MorningWithTask() As ScheduleTrigger
         Dim morning As New ScheduleTrigger With {.MacroName = "MorningOn", .Description = "Morning On"}
         morning.Schedules.Add(New ScheduleTask With {.ActiveMacro = morning, .TaskHour = 7, .TaskMinutes = 30,
             .DaysOfTheWeek = New List(Of DayOfWeek) From {DayOfWeek.Monday}, .Description = "Wake up"})
+        Return morning
+    End Function
+
+    <Fact>
+    Public Sub TasksAreAddedEditedDeletedAndWrittenBackOnClose()
+        Dim mc As New MasterController()
+        Dim morning = MorningWithTask()
         Dim night As New ScheduleTrigger With {.MacroName = "NightOff", .Description = "Night Off"}
         mc.Triggers.Triggers.AddRange({New BasicTrigger With {.Type = TriggerType.Startup}, morning, night})
         Dim dlg As New Scheduling()
@@ -67,9 +73,7 @@ Public Class SchedulingTests
     <Fact>
     Public Sub TriggerBoxFollowsTheTaskAndATaskNeedsADay()
         Dim mc As New MasterController()
-        Dim morning As New ScheduleTrigger With {.MacroName = "MorningOn", .Description = "Morning On"}
-        morning.Schedules.Add(New ScheduleTask With {.ActiveMacro = morning, .TaskHour = 7, .TaskMinutes = 30,
-            .DaysOfTheWeek = New List(Of DayOfWeek) From {DayOfWeek.Monday}, .Description = "Wake up"})
+        Dim morning = MorningWithTask()
         Dim night As New ScheduleTrigger With {.MacroName = "Night", .Description = "Night"}
         Dim nightOff As New ScheduleTrigger With {.MacroName = "NightOff", .Description = "Night Off"}
         mc.Triggers.Triggers.AddRange({morning, night, nightOff})
