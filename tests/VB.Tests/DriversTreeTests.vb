@@ -10,14 +10,25 @@ Public Class DriversTreeTests
         Return Drivers.DriversTreeDlg
     End Function
 
+    ''' <summary>Shows the dialog as the program does, with the user's steps run while it is shown.</summary>
+    Private Shared Function Show(dlg As DriversTreeDlg, steps As Action) As DialogResult
+        Dim handler As DriversTreeDlg.ShowDialogEventEventHandler = Sub(s, e) steps()
+        AddHandler dlg.ShowDialogEvent, handler
+        Try
+            Return dlg.ShowDialog(Nothing, False, DriverLevels.LEVEL_REVISION, True, True, True)
+        Finally
+            RemoveHandler dlg.ShowDialogEvent, handler
+        End Try
+    End Function
+
     <Fact>
     Public Sub DialogActionsChangeTheCatalogueOnDisk()
         Dim dlg = SavedCatalogue()
         Dim answers As New Queue(Of String)({"Gamma", "", "Acme", "Zeta"})
         DriversGlobals.ShowInputBoxDialog = Function(title, text, avoid) answers.Dequeue()
         DriversGlobals.ShowMessageDialog = Function(text) True
-        Dim handler As DriversTreeDlg.ShowDialogEventEventHandler =
-            Sub(s, e)
+        Dim result = Show(dlg,
+            Sub()
                 dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
@@ -30,13 +41,8 @@ Public Class DriversTreeTests
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Delete)
                 dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Zeta", "S1")
                 dlg.SetDialogResultOK()
-            End Sub
-        AddHandler dlg.ShowDialogEvent, handler
-        Try
-            Assert.Equal(DialogResult.OK, dlg.ShowDialog(Nothing, False, DriverLevels.LEVEL_REVISION, True, True, True))
-        Finally
-            RemoveHandler dlg.ShowDialogEvent, handler
-        End Try
+            End Sub)
+        Assert.Equal(DialogResult.OK, result)
         Assert.Equal({"Illegal Vendor name.", "Vendor already exists!"}, Messages)
         Assert.Equal("Beta-Copy,Gamma,Zeta", ChildNames(Find(dlg.DriverDataList, "Drivers")))
         Dim drvDir = DriverUtl.GetConfigDriversDrvDir()
@@ -50,8 +56,8 @@ Public Class DriversTreeTests
         Dim dlg = SavedCatalogue()
         Dim answers As New Queue(Of String)({"P2", "p1", "b", "S2", "B"})
         DriversGlobals.ShowInputBoxDialog = Function(title, text, avoid) answers.Dequeue()
-        Dim handler As DriversTreeDlg.ShowDialogEventEventHandler =
-            Sub(s, e)
+        Show(dlg,
+            Sub()
                 dlg.IsLatestRevisions = False
                 dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Acme")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
@@ -65,13 +71,7 @@ Public Class DriversTreeTests
                 dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Beta", "S2")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Add)
                 dlg.SetDialogResultOK()
-            End Sub
-        AddHandler dlg.ShowDialogEvent, handler
-        Try
-            dlg.ShowDialog(Nothing, False, DriverLevels.LEVEL_REVISION, True, True, True)
-        Finally
-            RemoveHandler dlg.ShowDialogEvent, handler
-        End Try
+            End Sub)
         Assert.Equal({"Device already exists!", "Revision already exists!"}, Messages)
         Assert.Equal({"Projector", "Projector", "Generic", "Projector"},
                      {"P1\A", "P1\B-Copy", "P2\A", "P1\B"}.Select(Function(p) New DriverTreeNode("Acme\" & p).GetRevision().DeviceType))
@@ -84,18 +84,13 @@ Public Class DriversTreeTests
     Public Sub CancelRestoresTheCatalogue()
         Dim dlg = SavedCatalogue()
         DriversGlobals.ShowInputBoxDialog = Function(title, text, avoid) "Omega"
-        Dim handler As DriversTreeDlg.ShowDialogEventEventHandler =
-            Sub(s, e)
+        Dim result = Show(dlg,
+            Sub()
                 dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Acme")
                 dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Edit)
                 dlg.SetDialogResultCancel()
-            End Sub
-        AddHandler dlg.ShowDialogEvent, handler
-        Try
-            Assert.Equal(DialogResult.Cancel, dlg.ShowDialog(Nothing, False, DriverLevels.LEVEL_REVISION, True, True, True))
-        Finally
-            RemoveHandler dlg.ShowDialogEvent, handler
-        End Try
+            End Sub)
+        Assert.Equal(DialogResult.Cancel, result)
         Assert.Equal("Acme/P1/A:Power On;Acme/P1/B:Power On;Beta/S1/A:Play", Names(Drivers.GetInstance()))
         Assert.True(System.IO.File.Exists(Path.Combine(DriverUtl.GetConfigDriversDrvDir(), "Acme_P1_A")))
     End Sub
