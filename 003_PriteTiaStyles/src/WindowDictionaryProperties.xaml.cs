@@ -182,8 +182,8 @@ namespace PriteTia.Styles
 
         /// <summary>
         /// The close runs in this order: raise the shared Closing event, then either animate or
-        /// close at once. When the close is cancelled, the window stays open and nothing else
-        /// happens.
+        /// close once the dispatcher is free, outside any Closing handler. When the close is
+        /// cancelled, the window stays open and nothing else happens.
         /// </summary>
         public static void CloseWindow(Window w)
         {
@@ -200,7 +200,12 @@ namespace PriteTia.Styles
                 }
                 else
                 {
-                    w.Close();
+                    _isClosingAnimation = true;
+                    w.Dispatcher.BeginInvoke(new Action(() =>
+                    {
+                        w.Close();
+                        _isClosingAnimation = false;
+                    }));
                 }
             }
         }
@@ -250,10 +255,10 @@ namespace PriteTia.Styles
                 if (w.Height > workArea.Height)
                     w.Height = workArea.Height;
 
-                // The bottom is checked against the work area's Height alone and not Top + Height,
-                // so a work area that does not start at 0 is measured from 0.
-                if (w.Top + w.Height > workArea.Height)
-                    w.Top = workArea.Height - w.Height;
+                // The bottom is checked against the work area's Top + Height, so a work area that
+                // does not start at 0 is measured from its own top.
+                if (w.Top + w.Height > workArea.Top + workArea.Height)
+                    w.Top = workArea.Top + workArea.Height - w.Height;
             }
         }
 
