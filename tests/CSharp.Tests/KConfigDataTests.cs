@@ -5,6 +5,8 @@ using System.IO;
 using System.Linq;
 using KConfigData;
 using KConfigData.DriverParams;
+using KConfigData.JsonObjects;
+using Newtonsoft.Json;
 using Xunit;
 
 namespace CSharp.Tests
@@ -90,6 +92,20 @@ namespace CSharp.Tests
             Assert.Equal("233.png", Path.GetFileName(UtlImages.AddImageToButtonImagesDirectory(Image(src, "\u00e9.png", 2, 2, Color.Blue))));
             Assert.False(UtlImages.IsButtonImagesDirectoryToBig());
             Directory.Delete(work, true);
+        }
+    }
+
+    public class ScenarioDataTests
+    {
+        static bool IsNotDeleted(string json) => JsonConvert.DeserializeObject<ScenarioData>(json).IsNotDeleted();
+
+        [Fact]
+        public void DeletedFlagAsBooleanOrNumberCountsAsDeleted()
+        {
+            Assert.False(IsNotDeleted("{\"deleted\":true}"));
+            Assert.False(IsNotDeleted("{\"deleted\":1}"));
+            Assert.True(IsNotDeleted("{\"deleted\":false}"));
+            Assert.True(IsNotDeleted("{\"deleted\":0}"));
         }
     }
 }

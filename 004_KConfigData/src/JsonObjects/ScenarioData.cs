@@ -5,8 +5,8 @@ namespace KConfigData.JsonObjects {
 		public int scenario_id { get; set; }
 
 		/// <summary>
-		/// Only null, "0" or any text other than "true" count as not deleted; a boolean true from
-		/// JSON reads as "True" and so also counts as not deleted.
+		/// Only null, "0" or any text other than "true" or "1" count as not deleted; a boolean true from
+		/// JSON reads as "True" and so counts as deleted.
 		/// </summary>
 		public bool IsNotDeleted() {
 			bool isNotDeleted = false;
@@ -17,7 +17,7 @@ namespace KConfigData.JsonObjects {
 				else if (deleted.ToString() == "0") {
 					isNotDeleted = true;
 				}
-				else if (deleted.ToString() != "true") {
+				else if (!string.Equals(deleted.ToString(), "true", System.StringComparison.OrdinalIgnoreCase) && deleted.ToString() != "1") {
 					isNotDeleted = true;
 				}
 			}
