@@ -194,7 +194,7 @@ namespace KConfigData {
 
 		/// <summary>
 		/// Copies images from the legacy per-user folder into the current one, then deletes the
-		/// legacy files; the folder itself remains.
+		/// legacy files that the current folder holds; the folder itself remains.
 		/// </summary>
 		private static void CopyImagesAndDeleteOldVersionImagesDirectory() {
 			string oldVersionDirectory = GetOldVersionButtonImagesDirectory();
@@ -208,7 +208,9 @@ namespace KConfigData {
 					string[] files = Directory.GetFiles(oldVersionDirectory);
 					foreach (var file in files) {
 						try {
-							File.Delete(file);
+							if (!string.IsNullOrWhiteSpace(newVersionDirectory) && File.Exists(Path.Combine(newVersionDirectory, Path.GetFileName(file)))) {
+								File.Delete(file);
+							}
 						}
 						catch { }
 					}
