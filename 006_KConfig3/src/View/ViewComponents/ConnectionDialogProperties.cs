@@ -56,9 +56,9 @@ namespace KConfig3.View.ViewComponents
                 dlg.ShowDialog();
                 // The result is written back even when cancelled; it may then be the unchanged
                 // link or null.
-                ConnectionDialogProperties.SetConnection(sender, dlg.connect);
+                sender.SetCurrentValue(ConnectionProperty, dlg.connect);
                 // Clearing the flag lets the next change to true open the dialog again.
-                ConnectionDialogProperties.SetIsDialogVisible(sender, false);
+                sender.SetCurrentValue(IsDialogVisibleProperty, false);
                 dlg.ShowErrors = false;
             }
         }
