@@ -187,10 +187,10 @@ Public Class Revision
                         command_override_as = True
                         ' Same overwrite-mode rules as in AddCommands: 1 overwrites all, 2 keeps
                         ' all, anything else asks.
-                        If (Drivers.GetOverwriteMode() = 1) Then
+                        If (Drivers.GetOverwriteMode() = Drivers.OVERWRITE_MODE_ALL) Then
                             command_override_as = False
                             do_query = True
-                        ElseIf (Drivers.GetOverwriteMode() = 2) Then
+                        ElseIf (Drivers.GetOverwriteMode() = Drivers.OVERWRITE_MODE_NONE) Then
                             command_override_as = False
                             do_query = False
                         End If
@@ -211,12 +211,12 @@ Public Class Revision
                                 do_query = True
                             ElseIf dialogresult = KConfigData.DuplicateCommandConstants.OVERWRITE_YES_ALL Then
                                 do_query = True
-                                Drivers.SetOverwriteMode(1)
+                                Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_ALL)
                             ElseIf dialogresult = KConfigData.DuplicateCommandConstants.OVERWRITE_NO Then
                                 do_query = False
                             ElseIf dialogresult = KConfigData.DuplicateCommandConstants.OVERWRITE_NO_ALL Then
                                 do_query = False
-                                Drivers.SetOverwriteMode(2)
+                                Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_NONE)
                             End If
                         End If
                         If do_query Then
@@ -259,10 +259,10 @@ Public Class Revision
                     ' Mode 1 overwrites every duplicate and mode 2 keeps every existing one, both
                     ' without asking. Any other mode asks per duplicate.
                     command_override_as = True
-                    If (Drivers.GetOverwriteMode() = 1) Then
+                    If (Drivers.GetOverwriteMode() = Drivers.OVERWRITE_MODE_ALL) Then
                         command_override_as = False
                         do_command = True
-                    ElseIf (Drivers.GetOverwriteMode() = 2) Then
+                    ElseIf (Drivers.GetOverwriteMode() = Drivers.OVERWRITE_MODE_NONE) Then
                         command_override_as = False
                         do_command = False
                     End If
@@ -288,12 +288,12 @@ Public Class Revision
                             do_command = True
                         ElseIf dialogresult = KConfigData.DuplicateCommandConstants.OVERWRITE_YES_ALL Then
                             do_command = True
-                            Drivers.SetOverwriteMode(1)
+                            Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_ALL)
                         ElseIf dialogresult = KConfigData.DuplicateCommandConstants.OVERWRITE_NO Then
                             do_command = False
                         ElseIf dialogresult = KConfigData.DuplicateCommandConstants.OVERWRITE_NO_ALL Then
                             do_command = False
-                            Drivers.SetOverwriteMode(2)
+                            Drivers.SetOverwriteMode(Drivers.OVERWRITE_MODE_NONE)
                         End If
                     End If
                     If do_command Then
