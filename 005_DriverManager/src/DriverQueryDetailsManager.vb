@@ -1297,7 +1297,7 @@ Public Class DriverQueryDetailsManager
                 If (tempByteArray.Length > 1) Then
                     tempByteArray = Nothing
                 End If
-            ElseIf (tempByteArray.Length > 400) Then
+            ElseIf (tempByteArray.Length > DriversGlobals.MAX_COMMAND_LENGTH) Then
                 tempByteArray = Nothing
             End If
         End If

@@ -742,7 +742,7 @@ Public Class DriverTableDetailsManager
     ''' </summary>
     Private Function UpdateCommandData(command As String) As Boolean
         Dim result As Byte() = CommandDataToBytes(command)
-        If result IsNot Nothing AndAlso result.Length > 400 Then
+        If result IsNot Nothing AndAlso result.Length > DriversGlobals.MAX_COMMAND_LENGTH Then
             result = Nothing
         End If
         If Not String.IsNullOrEmpty(command) And result Is Nothing Then

@@ -112,7 +112,7 @@ Public Class DriverTableItemManager
             ' Teste, ob man die Größe der Daten noch in ein Kommando hineinschreiben kann (Voraussetzung für eine Adressierung)
             If commandBytes IsNot Nothing Then
                 ' 400 bytes still passes; 401 or more counts as Invalid, like a failed conversion.
-                If commandBytes.Length > 400 Then
+                If commandBytes.Length > DriversGlobals.MAX_COMMAND_LENGTH Then
                     commandBytes = Nothing
                 End If
             End If
