@@ -405,7 +405,7 @@ Public Class DriverTableDetailsManager
         SelectEvery = 1
         IsLinear = True
         ValidationFunc = DriverViewUtl.GetValidationFunc
-        MaxCommandNameLength = 15
+        MaxCommandNameLength = DriversGlobals.MAX_COMMAND_NAME_LENGTH
         _driverTableItemManagerList = New List(Of DriverTableItemManager)
         IsAscii = True
     End Sub

@@ -407,7 +407,7 @@ Public Class MainDriverEditorManager
 
     Private Sub InitDriverCommandInfoView()
         ' The view limits command names to 15 characters.
-        CommandInfoModel.MaxCommandNameLength = 15
+        CommandInfoModel.MaxCommandNameLength = DriversGlobals.MAX_COMMAND_NAME_LENGTH
         CommandInfoModel.ValidationFunc = DriverViewUtl.GetValidationFunc()
 
         ' Switching between hex, decimal and ASCII re-renders the current syntax through
