@@ -80,8 +80,8 @@ Public Class DriverUtl
         For Each vendor As Vendor In drivers.Vendors
             For Each device As Device In vendor.Devices
                 For Each revision As Revision In device.Revisions
+                    Dim streamWriter As StreamWriter = Nothing
                     Try
-                        Dim streamWriter As StreamWriter = Nothing
 
                         Dim objectXmlSerializer As XmlSerializer = New XmlSerializer(revision.GetType())
                         streamWriter = New StreamWriter(Path.Combine(sPath, vendor.Name & "_" & device.Name & "_" & revision.Name & ".xml"))
@@ -90,6 +90,10 @@ Public Class DriverUtl
                         streamWriter.Dispose()
                     Catch ex As Exception
 
+                    Finally
+                        If streamWriter IsNot Nothing Then
+                            streamWriter.Dispose()
+                        End If
                     End Try
                 Next
             Next
@@ -324,10 +328,11 @@ Public Class DriverUtl
 
             End Try
             Try
-                Dim streamWriter As New StreamWriter(configDriversStructPath)
-                Dim objectXmlSerializer As New XmlSerializer(drivers.GetType)
-                objectXmlSerializer.Serialize(streamWriter, drivers)
-                streamWriter.Close()
+                Using streamWriter As New StreamWriter(configDriversStructPath)
+                    Dim objectXmlSerializer As New XmlSerializer(drivers.GetType)
+                    objectXmlSerializer.Serialize(streamWriter, drivers)
+                    streamWriter.Close()
+                End Using
             Catch ex As Exception
 
             End Try
