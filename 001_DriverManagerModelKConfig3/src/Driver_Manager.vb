@@ -504,7 +504,7 @@ Public Class CommandsTreeXml
             Next
 
             For Each t In xml.TableCommands
-                For Each ttt In xml.TableCommands(0).Commands
+                For Each ttt In t.Commands
                     AddCommand(ttt.Name, CommandGroupTypes.Tables)
                 Next
             Next
@@ -543,9 +543,12 @@ Public Class CommandsTreeXml
     Public Shared Sub LoadXml(ByVal filename As String, ByRef xml As CommandsTreeXml)
         Dim serializer = New Xml.Serialization.XmlSerializer(GetType(CommandsTreeXml))
         Dim fStream = New FileStream(filename, FileMode.Open)
-        xml = CType(serializer.Deserialize(fStream), CommandsTreeXml)
-        xml.FileName = filename
-        fStream.Close()
+        Try
+            xml = CType(serializer.Deserialize(fStream), CommandsTreeXml)
+            xml.FileName = filename
+        Finally
+            fStream.Close()
+        End Try
     End Sub
 
     ''' <summary>
