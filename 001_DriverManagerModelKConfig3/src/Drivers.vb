@@ -1130,18 +1130,25 @@ Public Class Drivers
     Private Shared Sub DoSaveAsync(fileName As String, combineCommandsTreeXmlFilename As String, cmdTreeXml As CommandsTreeXml)
         ' GetSortedVendors sorts the shared Vendors list in place on a pool thread. Nothing is
         ' written when there are no vendors, but DriversSaved is still raised.
-        Dim t = Task.Factory.StartNew(Sub()
+        Dim t As Task = Nothing
+        t = Task.Factory.StartNew(Sub()
                                           If GetInstance().GetSortedVendors().Count > 0 Then
                                               Try
                                                   Encryption.NewEncryptAndSerialize(fileName, GetInstance())
                                               Catch ex As Exception
-
+                                                  Throw
                                               End Try
                                           End If
                                       End Sub
                        ).ContinueWith(Sub(x)
                                           Try
-                                              RaiseEvent DriversSaved(GetInstance(), New EventArgs)
+                                              If x.IsFaulted Then
+                                                  If DriversGlobals.ShowMessage IsNot Nothing Then
+                                                      DriversGlobals.ShowMessage.Invoke(x.Exception.InnerException.ToString(), [String].Empty)
+                                                  End If
+                                              Else
+                                                  RaiseEvent DriversSaved(GetInstance(), New EventArgs)
+                                              End If
                                           Catch ex As Exception
 
                                           End Try
@@ -1154,7 +1161,7 @@ Public Class Drivers
                                               CommandsTreeXml.CreateXml("", cmdTreeXml)
                                           End If
 
-                                          _saveTaskList.Remove(x)
+                                          _saveTaskList.Remove(t)
                                       End Sub,
                                       TaskScheduler.FromCurrentSynchronizationContext())
         ' The continuation is posted to the current synchronization context. When called on the UI
@@ -1395,19 +1402,19 @@ Public Class Drivers
 
                     If tmpDriver.Queries(index).Alerts Is Nothing Then
                         tmpDriver.Queries(index).Alerts = New List(Of Alerts)
-                        tmpDriver.Queries(index).Alerts.Add(warningAlert)
                     End If
+                    tmpDriver.Queries(index).Alerts.Add(warningAlert)
 
                 Case "CRITICAL"
                     Dim criticalAlert As Alerts
 
-                    criticalAlert._sevirity = AlertsSevirity.WARNING
+                    criticalAlert._sevirity = AlertsSevirity.CRITICAL
                     criticalAlert._value = queryParts(1)
 
                     If tmpDriver.Queries(index).Alerts Is Nothing Then
                         tmpDriver.Queries(index).Alerts = New List(Of Alerts)
-                        tmpDriver.Queries(index).Alerts.Add(criticalAlert)
                     End If
+                    tmpDriver.Queries(index).Alerts.Add(criticalAlert)
                 Case "AlertEnabled"
                     tmpDriver.Queries(index)._isAlertsEnabled = CBool(queryParts(1))
             End Select
