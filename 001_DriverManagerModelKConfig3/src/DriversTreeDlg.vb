@@ -481,6 +481,16 @@ Public Class DriversTreeDlg
                 'selected node is revision
                 _selectedDriver = GetDriverTreeNodeByFullPath(selectedNode, fullPath)
 
+                ' When sorting by type, the first path segment is the device type, so the vendor
+                ' is found from the Device stored in the node's Tag.
+                If _sortDriversByType AndAlso
+                    TypeOf selectedNode.Tag Is Device Then
+                    Dim fVendor As Vendor = (From x In Drivers.GetInstance().GetSortedVendors() Where x.HasDevice(TryCast(selectedNode.Tag, Device))).FirstOrDefault()
+                    If fVendor IsNot Nothing Then
+                        _selectedDriver.strVendor = fVendor.ToString()
+                    End If
+                End If
+
                 ' A depth-2 path has no revision segment, so the latest revision is filled in.
                 Dim fLatestRevision As Revision = _selectedDriver.GetLatestRevision()
                 If fLatestRevision IsNot Nothing Then
