@@ -75,7 +75,7 @@ Public Class DriversWebLoadUtl
                     ServerDrivers = If(confDriverStream IsNot Nothing, DriverUtl.LoadConfigDriversStruct(confDriverStream), Nothing)
                     PopulateDriverDataList(ServerDrivers)
 
-                    If Drivers.DriversWebLoadUtl.DriverDataList.Count > 0 Then
+                    If DriverDataList.Count > 0 Then
                         RaiseEvent ShowDriversDownload(Me, New EventArgs())
                     End If
                 End If
@@ -236,10 +236,11 @@ Public Class DriversWebLoadUtl
                         Catch ex As Exception
                         End Try
                     End If
-                    Dim fl = File.Create(fileName)
-                    fl.Seek(0, SeekOrigin.Begin)
-                    driverStream.CopyTo(fl)
-                    fl.Close()
+                    Using fl = File.Create(fileName)
+                        fl.Seek(0, SeekOrigin.Begin)
+                        driverStream.CopyTo(fl)
+                        fl.Close()
+                    End Using
                     ' Returns the full local path. Nothing means the file was not saved.
                     Return fileName
                 End If
