@@ -69,10 +69,10 @@ Public Class IPAddress
     End Sub
 
     ''' <summary>
-    ''' The index is 1-based: 1 sets the first byte. An index below 1 is ignored.
+    ''' The index is 1-based: 1 sets the first byte. An index outside 1 to 4 is ignored.
     ''' </summary>
     Public Sub SetAddress(ByVal index As Integer, ByVal value As Byte)
-        If index < 1 Or index > 6 Then Return
+        If index < 1 Or index > 4 Then Return
 
         _address(index - 1) = value
     End Sub
