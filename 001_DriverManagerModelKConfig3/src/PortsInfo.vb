@@ -60,6 +60,10 @@ Public Module PortsInfo
             End If
         End Function
 
+        Public Overrides Function GetHashCode() As Integer
+            Return ToString().GetHashCode()
+        End Function
+
         ''' <summary>
         ''' Format is machine:group:id, e.g. "1:2:3"; an unset address shows as "-1:-1:-1".
         ''' </summary>
