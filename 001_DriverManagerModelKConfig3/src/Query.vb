@@ -82,7 +82,12 @@ Public Class Query
         For i As Integer = 0 To _query.QueryExceptedResult.Length - 1
             Me._queryExceptedResult(i)._commandString = _query.QueryExceptedResult(i)._commandString
             Me._queryExceptedResult(i)._statusKey = _query.QueryExceptedResult(i)._statusKey
-            Me._queryExceptedResult(i)._ResultOperator = _query.QueryExceptedResult(i)._ResultOperator
+            If _query.QueryExceptedResult(i)._ResultOperator Is Nothing Then
+                Me._queryExceptedResult(i)._ResultOperator = Nothing
+            Else
+                Me._queryExceptedResult(i)._ResultOperator = New ResultOperators
+                Me._queryExceptedResult(i)._ResultOperator._operator = _query.QueryExceptedResult(i)._ResultOperator._operator
+            End If
         Next
         Me.MaxAllowedTimeInterval = _query.MaxAllowedTimeInterval
     End Sub
