@@ -74,6 +74,7 @@ Public Class Revision
         ' Replaces the 1/1/2006 initializer with today's date.
         CreationDate = Today
         Commands = New List(Of Command)()
+        Queries = New List(Of Query)()
         ParamSet = New DriverParamSet()
     End Sub
 
@@ -513,7 +514,7 @@ Public Class Revision
         If Not String.IsNullOrWhiteSpace(Me.Name) AndAlso Me.Name.ToLower().Contains(filterName.ToLower()) AndAlso (
                         ((String.IsNullOrWhiteSpace(Me.DeviceType)) AndAlso
                         (String.IsNullOrWhiteSpace(filterType))) OrElse
-                        Me.DeviceType.ToLower().Contains(filterType.ToLower())) Then
+                        (Me.DeviceType IsNot Nothing AndAlso Me.DeviceType.ToLower().Contains(filterType.ToLower()))) Then
             Return True
         End If
         Return False
