@@ -115,7 +115,7 @@ Public Class QueryFormat
                 Dim temp As Byte() = New Byte(3) {}
                 ' The bytes land from index 0, so for short replies the low byte comes first. For
                 ' example, {02,01} is read as 258.
-                Array.Copy(output, 0, temp, Math.Min(0, 4 - output.Length), Math.Min(4, output.Length))
+                Array.Copy(output, 0, temp, 0, Math.Min(4, output.Length))
                 If BitConverter.IsLittleEndian = False Then Array.Reverse(temp) 'Should not revesre the array if the Gui Pc is Big Endian
                 result = BitConverter.ToInt32(temp, 0)
             End If
