@@ -24,11 +24,11 @@ Public Class CommandsTreeXml
             For Each groupXML As CommandGroup In xml.CommandGroups
                 AddGroup(groupXML.Name)
                 For Each commandXML As CommandId In groupXML.Commands
-                    AddCommand(commandXML.Name, groupXML.Name)
+                    AddCommand(commandXML.Name, groupXML.Name.Replace(" ", "_"))
                 Next
             Next
             For Each groupXML As CommandGroup In xml.TableCommands
-                For Each commandXML As CommandId In xml.TableCommands(0).Commands
+                For Each commandXML As CommandId In groupXML.Commands
                     AddCommand(commandXML.Name, CommandsTreeXml.CommandGroupTypes.Tables)
                 Next
             Next
@@ -61,9 +61,12 @@ Public Class CommandsTreeXml
     Public Shared Sub LoadXml(ByVal filename As String, ByRef xml As CommandsTreeXml)
         Dim x As New XmlSerializer(GetType(CommandsTreeXml))
         Dim s As New FileStream(filename, FileMode.Open)
-        xml = x.Deserialize(s)
-        xml.FileName = filename
-        s.Close()
+        Try
+            xml = x.Deserialize(s)
+            xml.FileName = filename
+        Finally
+            s.Close()
+        End Try
     End Sub
     Public Shared Sub CreateXml(ByVal filename As String, ByVal xml As CommandsTreeXml)
         ' An empty name falls back to the file the tree was loaded from, so the original file is
@@ -153,6 +156,7 @@ Public Class CommandsTreeXml
     End Function
     Public Function AddGroup(ByVal group As String) As Boolean
         If String.IsNullOrEmpty(group) Then Return False
+        group = group.Replace(" ", "_")
         If Not GetGroupByName(group) Is Nothing Then Return False
         Try
             Dim newGroup As New CommandGroup
