@@ -524,8 +524,13 @@ Public Class ControlDevice
         Dim myFileStream As FileStream = _
            New FileStream(filename, FileMode.Open)
         ' Call the Deserialize method and cast to the object type.
-        Dim dvs As DeviceXml = (CType(mySerializer.Deserialize _
-           (myFileStream), DeviceXml))
+        Dim dvs As DeviceXml
+        Try
+            dvs = (CType(mySerializer.Deserialize _
+               (myFileStream), DeviceXml))
+        Finally
+            myFileStream.Close()
+        End Try
         _deviceXml = dvs
         _model = dvs.Model
         _ports = dvs.Ports
