@@ -1044,7 +1044,8 @@ Public Class DriverQueryDetailsManager
                 Me.currentRevision.AddQuery(Me.CurrentQuery)
             End If
         Catch ex As Exception
-
+            DriversGlobals.ShowMessage?.Invoke(String.Empty, ex.Message)
+            Return False
         End Try
 
         Return True
@@ -1334,7 +1335,7 @@ Public Class DriverQueryDetailsManager
                 Me._stopValue = commandStr
                 Me.StopValueCurrentState = res
             Case TextSource.CommandData
-                Me._cmdDataTest = Me._cmdDataTest
+                Me._cmdDataTest = commandStr
         End Select
 
         Return res
@@ -1422,13 +1423,13 @@ Public Class DriverQueryDetailsManager
     End Sub
 
     Private Sub CommandDataTextChanged(sender As Object, e As EventArgs)
-        If (Me.DriverQueryItemList Is Nothing OrElse Me.DriverQueryItemList.Count > 0 OrElse TryCast(sender, DriverQueryItemManager) Is Nothing) Then
+        If (Me.DriverQueryItemList Is Nothing OrElse Me.DriverQueryItemList.Count = 0 OrElse TryCast(sender, DriverQueryItemManager) Is Nothing) Then
             Return
         End If
 
         Dim res = Me.ProcessCommandData(CType(sender, DriverQueryItemManager).CommandData, TextSource.CommandData, Me.SelectedAnswFormat = Me.AnswFormatList.Item(0))
 
-        If (res <> CommandSyntaxState.SYNTAX_ERROR) Then
+        If (res <> CommandSyntaxState.SYNTAX_ERROR AndAlso CType(sender, DriverQueryItemManager).CommandData <> Me._cmdDataTest) Then
             CType(sender, DriverQueryItemManager).CommandData = Me._cmdDataTest
         End If
     End Sub
