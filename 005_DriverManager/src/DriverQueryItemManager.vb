@@ -117,7 +117,9 @@ Public Class DriverQueryItemManager
             {
                 .ResultName = Me.ResultName,
                 .OperatorStatus = Me.OperatorStatus,
-                .CommandData = Me.CommandData
+                .CommandData = Me.CommandData,
+                .EditCommandData = Me.EditCommandData,
+                .EditCommandDataState = Me.EditCommandDataState
             }
     End Function
 
