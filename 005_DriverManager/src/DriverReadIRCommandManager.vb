@@ -559,8 +559,7 @@ Public Class DriverReadIRCommandManager
                     ' The device must answer READY before the read starts. "ERR " with its
                     ' trailing space is taken to mean the device lacks the feature, and
                     ' anything else means no usable answer. Exceptions from the send,
-                    ' including a Nothing reply, are swallowed by the outer Catch with no
-                    ' message.
+                    ' including a Nothing reply, are reported by the outer Catch.
                     If response.Contains("READY") Then
                         ' Report to the user act
                         IsWaiting = True
@@ -587,7 +586,7 @@ Public Class DriverReadIRCommandManager
                                                                   Try
                                                                       ' Re-enabling the controls and restoring the wait
                                                                       ' state come before any parsing. A failure in the
-                                                                      ' parsing below is swallowed by the empty Catch, and
+                                                                      ' parsing below is reported by the Catch, and
                                                                       ' this order means it can never leave the panel
                                                                       ' disabled or the connection in the forced wait
                                                                       ' state.
@@ -613,7 +612,7 @@ Public Class DriverReadIRCommandManager
                                                                               ' dataLength 30 - 13 - 5 = 12, so bytes 13 to 24 are
                                                                               ' copied. A length of zero gives an empty array; a
                                                                               ' negative one makes this declaration throw, and the
-                                                                              ' empty Catch below absorbs that silently.
+                                                                              ' Catch below reports that.
                                                                               Dim dataLength As Integer = bytes.Length - dataIndex - 5
                                                                               Dim resultBytes(dataLength - 1) As Byte
                                                                               Array.Copy(bytes, dataIndex, resultBytes, 0, dataLength)
@@ -628,7 +627,7 @@ Public Class DriverReadIRCommandManager
                                                                           If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(String.Empty, "No response from the device.")
                                                                       End If
                                                                   Catch ex As System.Exception
-
+                                                                      If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(String.Empty, "Failed to get IR from device.")
                                                                   End Try
                                                               End Sub
                         ' RunWorkerAsync returns at once. The controls stay disabled and
@@ -643,7 +642,7 @@ Public Class DriverReadIRCommandManager
                     End If
 
                 Catch ex As System.Exception
-
+                    If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(String.Empty, "Failed to get response from device, try reseting device.")
                 End Try
             End If
         End If
