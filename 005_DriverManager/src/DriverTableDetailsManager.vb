@@ -622,7 +622,7 @@ Public Class DriverTableDetailsManager
         _driverTableItemManagerList.Insert(tempInt + 1, DirectCast(tempDriverTableItemManager, DriverTableItemManager))
         RaiseEvent DriverTableItemListChanged(Me, New EventArgs)
         RowsNumber = DriverTableItemList.Count
-        IsDuplicateEnabled = RowsNumber <= 300
+        IsDuplicateEnabled = RowsNumber < 300
         For tempIndex As Integer = tempInt To DriverTableItemList.Count - 1
             DriverTableItemList(tempIndex).Index = tempIndex
         Next
