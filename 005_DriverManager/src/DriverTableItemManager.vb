@@ -90,13 +90,14 @@ Public Class DriverTableItemManager
     End Property
     ''' <summary>
     ''' CommandData goes through its setter, so the copy's syntax state is recomputed. LevelMinimum
-    ''' stays 0 in the copy.
+    ''' is copied as well.
     ''' </summary>
     Public Function Clone() As IDriverTableItem Implements IDriverTableItem.Clone
         Return New DriverTableItemManager With {.IsChecked = Me.IsChecked,
                                                 .Index = Me.Index,
                                                 .CommandData = Me.CommandData,
-                                                .Level = Me.Level}
+                                                .Level = Me.Level,
+                                                .LevelMinimum = Me.LevelMinimum}
     End Function
 
     Public Function CheckCommandSyntax(commandStr As String) As Boolean
