@@ -34,9 +34,9 @@ Public Class DriverUtl
         End If
 
         If Directory.Exists(driverSaveDir) Then
-            ' The backup keeps the current catalogue file name, normally ConfigDrivers.xml,
-            ' because the fallback branches have already switched DriversFileName to that name.
-            Dim driverSavePath As String = Path.Combine(driverSaveDir, Path.GetFileName(Drivers.DriversFileName))
+            ' The backup is always named ConfigDrivers.xml, the name every successful load leaves
+            ' in DriversFileName.
+            Dim driverSavePath As String = Path.Combine(driverSaveDir, "ConfigDrivers.xml")
 
             ' A successful load refreshes the backup, and a failed backup copy is ignored. A
             ' failed load instead restores from the backup, in the new format only, and writes the
@@ -74,10 +74,10 @@ Public Class DriverUtl
 
                     Try
                         Dim ser = New System.Xml.Serialization.XmlSerializer(revision.[GetType]())
-                        Dim writer As New StreamWriter(Path.Combine(drvDir, vendor.Name & "_" & device.Name & "_" & revision.Name & ".xml"))
-                        Call ser.Serialize(writer, revision)
-                        writer.Close()
-                        writer.Dispose()
+                        Using writer As New StreamWriter(Path.Combine(drvDir, vendor.Name & "_" & device.Name & "_" & revision.Name & ".xml"))
+                            Call ser.Serialize(writer, revision)
+                            writer.Close()
+                        End Using
                     Catch exc As Exception
                     End Try
                 Next
@@ -289,10 +289,11 @@ Public Class DriverUtl
             Catch exc As Exception
             End Try
             Try
-                Dim wr As New StreamWriter(configDriversStructPath)
-                Dim ser As New System.Xml.Serialization.XmlSerializer(drivers.[GetType]())
-                Call ser.Serialize(wr, drivers)
-                wr.Close()
+                Using wr As New StreamWriter(configDriversStructPath)
+                    Dim ser As New System.Xml.Serialization.XmlSerializer(drivers.[GetType]())
+                    Call ser.Serialize(wr, drivers)
+                    wr.Close()
+                End Using
 
             Catch exc8 As Exception
             End Try
@@ -311,7 +312,7 @@ Public Class DriverUtl
         Dim res As Drivers = Nothing
 
         Try
-            Using stream As New FileStream(configDriversStructPath, FileMode.Open)
+            Using stream As New FileStream(configDriversStructPath, FileMode.Open, FileAccess.Read)
                 Dim ser As New System.Xml.Serialization.XmlSerializer(GetType(Drivers))
                 Try
                     res = DirectCast(ser.Deserialize(stream), Drivers)
