@@ -183,6 +183,7 @@ Public Class Drivers
 
 		Dim ser As New XmlSerializer(GetType(Drivers))
 		If fileName Is Nothing Then
+			IfNeedDeleteDelayFile
 			Return False
 		End If
 		Try
@@ -202,6 +203,7 @@ Public Class Drivers
 
 			Return True
 		Catch ex As Exception
+			IfNeedDeleteDelayFile
             Return False
         End Try
         
@@ -215,6 +217,7 @@ Public Class Drivers
 		IfNeedDelayReadingFile()
 
 		If fileName Is Nothing OrElse Not IO.File.Exists(fileName) Then
+			IfNeedDeleteDelayFile
 			Return False
 		End If
 		Try
@@ -222,6 +225,7 @@ Public Class Drivers
 			IfNeedDeleteDelayFile
             Return True
 		Catch ex As Exception
+			IfNeedDeleteDelayFile
             Return False
         End Try
         
@@ -852,7 +856,7 @@ Public Class Drivers
 	End Function
 
 	Public Sub SaveAsync(Optional cmdTreeXml As CommandsTreeXml = Nothing)
-		SaveAsync(defaultFileName, Nothing, Nothing)
+		SaveAsync(defaultFileName, Nothing, cmdTreeXml)
     End Sub
 
     Public Function GetSortedVendors() As List(Of Vendor)
@@ -1210,15 +1214,15 @@ Public Class Drivers
                     alertVar._value = tmpArray(1)
                     If (tmpDriver.Queries(iCount).Alerts Is Nothing) Then
                         tmpDriver.Queries(iCount).Alerts = New List(Of Alerts)
-                        tmpDriver.Queries(iCount).Alerts.Add(alertVar)
                     End If
+                    tmpDriver.Queries(iCount).Alerts.Add(alertVar)
                 Case "CRITICAL"
-                    alertVar._sevirity = AlertsSevirity.WARNING
+                    alertVar._sevirity = AlertsSevirity.CRITICAL
                     alertVar._value = tmpArray(1)
                     If (tmpDriver.Queries(iCount).Alerts Is Nothing) Then
                         tmpDriver.Queries(iCount).Alerts = New List(Of Alerts)
-                        tmpDriver.Queries(iCount).Alerts.Add(alertVar)
                     End If
+                    tmpDriver.Queries(iCount).Alerts.Add(alertVar)
                 Case "AlertEnabled"
                     tmpDriver.Queries(iCount)._isAlertsEnabled = CType(tmpArray(1), Boolean)
             End Select
@@ -2145,9 +2149,10 @@ Public Class Drivers
 	''' _saveTaskList, so IsSaving stays True until that step ends.
 	''' </summary>
 	Private Shared Sub DoSaveAsync(fileName As String, combineCommandsTreeXmlFilename As string, cmdTreeXml As CommandsTreeXml)
+		' GetSortedVendors sorts the live list in place, on the caller's thread, before every save.
+		GetInstance().GetSortedVendors()
 		Dim t As Task = Task.Factory.StartNew(Sub()
-			            ' GetSortedVendors sorts the live list in place before every save.
-			            If GetInstance().GetSortedVendors().Count > 0 Then
+			            If GetInstance().Vendors.Count > 0 Then
 				            Try
 				                Encryption.NewEncryptAndSerialize(fileName, GetInstance())
 				            Catch ex As Exception
@@ -2165,7 +2170,7 @@ Public Class Drivers
                     				CommandsTreeXml.CreateXml("", cmdTreeXml)
                     			End If
 
-                    			_saveTaskList.Remove(t2)
+                    			_saveTaskList.Remove(t)
                         End Sub, TaskScheduler.FromCurrentSynchronizationContext())
 		If _saveTaskList Is Nothing Then
 			_saveTaskList = New List(Of Task)
