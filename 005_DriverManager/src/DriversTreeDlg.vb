@@ -25,6 +25,7 @@ Public Class DriversTreeDlg
     Private _isLatestRevisions As Boolean
     Private _isShowServerDriversEnabled As Boolean
     Private _driverFilter As String
+    Private _treeViewOptionsKey As String
 
     Public Property DriverDataList As List(Of KConfigData.DriverData)
     Public Property SelectedDriverData As KConfigData.DriverData
@@ -161,11 +162,13 @@ Public Class DriversTreeDlg
         Dim selectedDriverPathsChanged As Boolean
 
         ' Don't refresh the trees if unnecessary
+        Dim optionsKey As String = String.Join("|", doShowCommands, minSelectableLevel, showIRNodes, showSerialNodes, _sortDriversByType, IsLatestRevisions)
         If currentTreeView.Nodes.Count <> 0 _
         AndAlso _doShowCommands = doShowCommands _
         AndAlso _minSelectableLevel = minSelectableLevel _
         AndAlso _showIRNodes = showIRNodes _
-        AndAlso _showSerialNodes = showSerialNodes Then
+        AndAlso _showSerialNodes = showSerialNodes _
+        AndAlso _treeViewOptionsKey = optionsKey Then
             selectedDriverPathsChanged = False
         Else
             selectedDriverPathsChanged = True
@@ -185,6 +188,7 @@ Public Class DriversTreeDlg
         ' last call. A new defaultDriver alone just refocuses.
         If selectedDriverPathsChanged Then
             RefreshDriversTree(currentTreeView)
+            _treeViewOptionsKey = optionsKey
         End If
 
         FocusOnDriver(currentTreeView, Me._defaultDriver)
@@ -484,6 +488,7 @@ Public Class DriversTreeDlg
 #Region "Private Functions"
 
     Private Sub RefreshDriversTree(ByVal currentTreeView As TreeView, Optional ByVal withRetrace As Boolean = True, Optional ByVal filterVendorOrType As String = Nothing, Optional ByVal filterDriver As String = Nothing)
+        _treeViewOptionsKey = Nothing
         Try
             If _sortDriversByType Then
                 SortTreeByType(currentTreeView, withRetrace, filterVendorOrType, filterDriver)
@@ -491,7 +496,10 @@ Public Class DriversTreeDlg
                 SortTreeByVendor(currentTreeView, withRetrace, filterVendorOrType, filterDriver)
             End If
         Catch ex As Exception
-
+            If currentTreeView.Nodes.Count = 0 Then
+                currentTreeView.Nodes.Add(New TreeNode("Drivers") With {.Tag = "Drivers"})
+            End If
+            KMain.MessageDialog.ShowDialog("Failed to build the drivers tree: " + ex.Message, False)
         End Try
         PopulateDriverDataList()
     End Sub
@@ -821,6 +829,7 @@ Public Class DriversTreeDlg
             g.Dispose()
         End If
 
+        aFont.Dispose()
         Return nodeRect
     End Function
 
@@ -865,6 +874,7 @@ Public Class DriversTreeDlg
         ' Set before the input box opens, so cancelling still leaves _selectedDriver on the
         ' selected node's path.
         _selectedDriver = New DriverTreeNode(selectedNode.FullPath.Substring(selectedNode.FullPath.IndexOf("\") + 1)) ' update this.selectedDriver to be used afterwards
+        If _selectedDriver.GetVendor() Is Nothing Then KMain.MessageDialog.ShowDialog("Devices can be added only under a vendor.", False) : Exit Sub
 
         ' Display an input box
         Dim inputBox As KMain.InputBoxDialog = CreateInputBoxDialog("Add Device", String.Empty)
@@ -1103,6 +1113,7 @@ Public Class DriversTreeDlg
     Private Sub DuplicateVendor()
         Dim selectedNode As TreeNode = treeDrivers.SelectedNode
         _selectedDriver = New DriverTreeNode(selectedNode.FullPath.Substring(selectedNode.FullPath.IndexOf("\") + 1)) ' update this.selectedDriver to be used afterwards
+        If _selectedDriver.GetVendor() Is Nothing Then KMain.MessageDialog.ShowDialog("Only a vendor can be duplicated.", False) : Exit Sub
         Dim v As Vendor = _selectedDriver.GetVendor().Clone()
         ' Appends "1" until the name is unused. Example: "V1" becomes "V1-Copy"; if that exists,
         ' "V1-Copy1", then "V1-Copy11". Each pass rescans the whole list.
