@@ -100,7 +100,11 @@ Public Class DriversWebLoadUtl
                         End Try
                     Next
 
-                    ServerDrivers = If(s IsNot Nothing, DriverUtl.LoadConfigDriversStruct(s), Nothing)
+                    Try
+                        ServerDrivers = If(s IsNot Nothing, DriverUtl.LoadConfigDriversStruct(s), Nothing)
+                    Catch ex As Exception
+                        ServerDrivers = Nothing
+                    End Try
                     PopulateDriverDataList(ServerDrivers)
                     ' The status is set before the event so handlers read the final value.
                     ' With no stream, ServerDrivers is Nothing and the list holds only the
@@ -196,7 +200,7 @@ Public Class DriversWebLoadUtl
     Private Function DownloadDriverFile(driverFileName As String) As String
         If _confDriverGetter IsNot Nothing Then
             Try
-                Dim driverStream = _confDriverGetter.GetDriverFile(driverFileName)
+                Using driverStream = _confDriverGetter.GetDriverFile(driverFileName)
                 If driverStream IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(DriverUtl.GetConfigDriversDirTemp()) Then
                     If Not Directory.Exists(DriverUtl.GetConfigDriversDirTemp) Then Directory.CreateDirectory(DriverUtl.GetConfigDriversDirTemp)
                     Dim fullFileName As String = Path.Combine(DriverUtl.GetConfigDriversDirTemp, driverFileName)
@@ -213,12 +217,14 @@ Public Class DriversWebLoadUtl
                         Catch ex As Exception
                         End Try
                     End If
-                    Dim driverFileStream = File.Create(fullFileName)
-                    driverFileStream.Seek(0, SeekOrigin.Begin)
-                    driverStream.CopyTo(driverFileStream)
-                    driverFileStream.Close()
+                    Using driverFileStream = File.Create(fullFileName)
+                        driverFileStream.Seek(0, SeekOrigin.Begin)
+                        driverStream.CopyTo(driverFileStream)
+                        driverFileStream.Close()
+                    End Using
                     Return fullFileName
                 End If
+                End Using
             Catch ex As Exception
 
             End Try
