@@ -174,6 +174,7 @@ Public Class Encryption
             End While
 
         Catch ex As Exception
+            Return False
         Finally
             If fs IsNot Nothing Then
                 fs.Close()
@@ -266,7 +267,7 @@ Public Class Encryption
 
             ' The  KEY and The  IV must be 8 bytes each
             Dim KeyOrIV As Byte() = System.Text.Encoding.ASCII.GetBytes("64bitPas")
-            Dim InitVectorString = System.Text.Encoding.ASCII.GetBytes("InitVector")
+            Dim InitVectorString = System.Text.Encoding.ASCII.GetBytes("InitVector".Substring(0, 8))
 
             'Create a crypto stream from the file stream and crypto service provider
             Using cryptoStream As CryptoStream = New CryptoStream(fileStream, NewDESProvider.CreateEncryptor(KeyOrIV, InitVectorString), CryptoStreamMode.Write)
@@ -290,7 +291,7 @@ Public Class Encryption
 
             ' The  KEY and The  IV must be 8 bytes each
             Dim KeyOrIV As Byte() = System.Text.Encoding.ASCII.GetBytes("64bitPas")
-            Dim InitVectorString = System.Text.Encoding.ASCII.GetBytes("InitVector")
+            Dim InitVectorString = System.Text.Encoding.ASCII.GetBytes("InitVector".Substring(0, 8))
 
 
             'Create a crypto stream from the file stream and crypto service provider
