@@ -70,10 +70,10 @@ Public Class IPAddress
 #Region "Methods"
 
     ''' <summary>
-    ''' The index is one-based, so 1 sets Address1. Values below 1 are ignored.
+    ''' The index is one-based, so 1 sets Address1. Values outside 1 to 4 are ignored.
     ''' </summary>
     Public Sub SetAddress(index As Integer, value As Byte)
-        If index < 1 Or index > 6 Then Return
+        If index < 1 Or index > 4 Then Return
         _address(index - 1) = value
     End Sub
 
