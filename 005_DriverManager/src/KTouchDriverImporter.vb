@@ -25,6 +25,7 @@ Public Class KTouchDriverImporter
             ' blank or conversion fails.
             Try
                 Me.Name = GetUniqueName(commandName, commandNameList)
+                If commandNameList IsNot Nothing Then commandNameList.Add(Me.Name)
                 Me.Command = commandText
                 If Not String.IsNullOrWhiteSpace(Me.Command) Then
                     UpdateCommand()
