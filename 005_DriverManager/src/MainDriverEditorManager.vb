@@ -1077,7 +1077,7 @@ Public Class MainDriverEditorManager
                             SetConvertProntoCommandSyntax()
                         End If
 
-                        If (currentCommand_ IsNot Nothing AndAlso currentCommand_.Bytes IsNot Nothing) Then _driverTestCommandManager.CurrentCommand = currentCommand_.Bytes
+                        _driverTestCommandManager.CurrentCommand = If(currentCommand_ IsNot Nothing, currentCommand_.Bytes, Nothing)
                         _driverTestCommandManager.CurrentCommandNonShared = currentCommand_
                         ' Cleared so the test panel does not keep the previous selection's shared
                         ' entry.
@@ -1632,7 +1632,7 @@ Public Class MainDriverEditorManager
             End If
             If selCommand Is Nothing Then
                 If Not String.IsNullOrEmpty(CommandInfoModel.CommandSyntax) Then
-                    If Not _currentRevision.GetCommandByName(CommandInfoModel.CommandSyntax, SelectedDriverData.Parent.Index = TreeRoots.IR, SelectedDriverData.Parent.Index = TreeRoots.Serial_Replies, True) Is Nothing Then
+                    If Not _currentRevision.GetCommandByName(CommandInfoModel.CommandName, SelectedDriverData.Parent.Parent.Index = TreeRoots.IR, SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies, True) Is Nothing Then
                         If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(nametype & " Error", nametype & " name exists.")
                         Return
                     End If
@@ -1739,7 +1739,7 @@ Public Class MainDriverEditorManager
                         Return
                     End If
                     If root_type = CommandsTreeXml.CommandGroupTypes.SerialIR Then
-                        If Not _currentRevision.GetCommandByName(newCommandName, SelectedDriverData.Parent.Index = TreeRoots.IR, SelectedDriverData.Parent.Index = TreeRoots.Serial_Replies, True) Is Nothing Then
+                        If Not _currentRevision.GetCommandByName(newCommandName, SelectedDriverData.Parent.Parent.Index = TreeRoots.IR, SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies, True) Is Nothing Then
                             If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke(nameType & " Error", nameType & " Name Exists.")
                             Return
                         End If
@@ -2253,7 +2253,8 @@ Public Class MainDriverEditorManager
 
     ''' <summary>
     ''' Writes the selected revision, marked custom, to the drivers directory, then serializes the
-    ''' whole set. Each step swallows its own error, so the second runs even when the first failed.
+    ''' whole set. Each step catches its own error, so the second runs even when the first failed,
+    ''' and a failed revision write is reported to the user.
     ''' </summary>
     Private Sub DoSave()
         Try
@@ -2267,7 +2268,7 @@ Public Class MainDriverEditorManager
             End If
 
         Catch ex As Exception
-
+            If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke("Save Error", "The revision could not be saved." & vbCrLf & ex.Message)
         End Try
 
         Try
