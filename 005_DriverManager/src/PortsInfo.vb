@@ -52,6 +52,10 @@ Public Module PortsInfo
             End If
         End Function
 
+        Public Overrides Function GetHashCode() As Integer
+            Return Me.MachineId Xor (Me.GroupId << 10) Xor (Me.Id << 20)
+        End Function
+
         Public Overrides Function ToString() As String
             Return Me.MachineId & ":" &
              Me.GroupId & ":" &
