@@ -96,9 +96,9 @@ Public Class Query
         If Not Me._queryCommand = _query.QueryCommand Then Return False
         If Not Me.MaxAllowedTimeInterval = _query.MaxAllowedTimeInterval Then Return False
         For i = 0 To _query.QueryExceptedResult.Length - 1
-            If Not Me._queryExceptedResult(i)._commandString = _query.QueryExceptedResult(i)._commandString Then Return False
-            If Not Me._queryExceptedResult(i)._statusKey = _query.QueryExceptedResult(i)._statusKey Then Return False
-            If Not Me._queryExceptedResult(i)._ResultOperator._operator = _query.QueryExceptedResult(i)._ResultOperator._operator Then Return False
+            If Not Me.QueryExceptedResult(i)._commandString = _query.QueryExceptedResult(i)._commandString Then Return False
+            If Not Me.QueryExceptedResult(i)._statusKey = _query.QueryExceptedResult(i)._statusKey Then Return False
+            If Not Me.QueryExceptedResult(i)._ResultOperator._operator = _query.QueryExceptedResult(i)._ResultOperator._operator Then Return False
         Next
         If Not Me._queryFormat.SameAs(_query.QueryFormat) Then Return False
         Return True
