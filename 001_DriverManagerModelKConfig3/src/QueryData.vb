@@ -215,9 +215,8 @@ Public Class QueryFormat
             ElseIf _answerFormat = AnswerFormat.NUMBER_BYTES_HIGHEST_LAST Then
                 Dim number32bit(3) As Byte
                 ' Bytes are placed from index 0 and read little-endian: {2, 1} becomes 02 01
-                ' 00 00, i.e. 258. More than four bytes gives a negative offset and ends in
-                ' Nothing.
-                Array.Copy(answerBuffer, 0, number32bit, Math.Min(0, (4 - answerBuffer.Length)), Math.Min(4, answerBuffer.Length))
+                ' 00 00, i.e. 258. Longer input keeps only its first four bytes.
+                Array.Copy(answerBuffer, 0, number32bit, 0, Math.Min(4, answerBuffer.Length))
                 If Not BitConverter.IsLittleEndian Then Array.Reverse(number32bit)
                 value = BitConverter.ToInt32(number32bit, 0)
             End If
