@@ -499,7 +499,7 @@ Public Class CommandsTreeXml
             For Each c In xml.CommandGroups
                 AddGroup(c.Name)
                 For Each cmd In c.Commands
-                    AddCommand(cmd.Name, c.Name)
+                    AddCommand(cmd.Name, c.Name.Replace(" ", "_"))
                 Next
             Next
 
@@ -659,16 +659,20 @@ Public Class CommandsTreeXml
 
     End Function
 
+    ''' <summary>
+    ''' Spaces become underscores, as in the overload below, so the name survives saving in
+    ''' DeviceType.Groups as one name.
+    ''' </summary>
     Public Function AddGroup(ByVal group As String) As Boolean
 
         If String.IsNullOrEmpty(group) Then
             Return False
-        ElseIf GetGroupByName(group) IsNot Nothing Then
+        ElseIf GetGroupByName(group.Replace(" ", "_")) IsNot Nothing Then
             Return False
         Else
             Try
                 Dim g = New CommandGroup
-                g.Name = group
+                g.Name = group.Replace(" ", "_")
                 g.Erasable = True
 
                 CommandGroups.Add(g)
