@@ -42,9 +42,9 @@ Public Class DriverUtl
         End If
 
         If Directory.Exists(driverSaveDir) Then
-            ' The backup name comes from whatever DriversFileName holds at this point. On a failed
-            ' load that may still be Drivers3.xml or the earlier value.
-            Dim driverSaveDirDriverPath As String = Path.Combine(driverSaveDir, Path.GetFileName(Drivers.DriversFileName))
+            ' The backup is always named ConfigDrivers.xml, the name every successful load leaves
+            ' in DriversFileName.
+            Dim driverSaveDirDriverPath As String = Path.Combine(driverSaveDir, "ConfigDrivers.xml")
             If retVal Then
                 Try
                     ' Copy errors are swallowed and do not change the result.
@@ -348,7 +348,7 @@ Public Class DriverUtl
     Public Shared Function LoadConfigDriversStruct(configDriversStructPath As String) As Drivers
         Dim retDrivers As Drivers = Nothing
         Try
-            Using fs As FileStream = New FileStream(configDriversStructPath, FileMode.Open)
+            Using fs As FileStream = New FileStream(configDriversStructPath, FileMode.Open, FileAccess.Read)
                 Dim objectXmlSerializer As XmlSerializer = New XmlSerializer(GetType(Drivers))
                 Try
                     retDrivers = objectXmlSerializer.Deserialize(fs)
