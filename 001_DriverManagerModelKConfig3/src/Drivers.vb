@@ -212,6 +212,7 @@ Public Class Drivers
 
         Dim reader As XmlSerializer = New XmlSerializer(GetType(Drivers))
         If fileName Is Nothing Then
+            IfNeedDeleteDelayFile()
             Return False
         End If
 
@@ -237,6 +238,7 @@ Public Class Drivers
 
             Return True
         Catch ex As Exception
+            IfNeedDeleteDelayFile()
             Return False
         End Try
     End Function
@@ -246,6 +248,7 @@ Public Class Drivers
 
         ' Unlike OldEncryptLoad, a missing file returns False before decrypting.
         If fileName Is Nothing OrElse File.Exists(fileName) = False Then
+            IfNeedDeleteDelayFile()
             Return False
         End If
 
@@ -256,6 +259,7 @@ Public Class Drivers
 
             Return True
         Catch ex As Exception
+            IfNeedDeleteDelayFile()
             Return False
         End Try
     End Function
@@ -2310,7 +2314,7 @@ Public Class Drivers
 
     ''' <summary>
     ''' This deletes the marker named by the last IfNeedDelayReadingFile call. The loaders call it
-    ''' only after a successful load.
+    ''' whether the load succeeded or failed.
     ''' </summary>
     Private Shared Sub IfNeedDeleteDelayFile()
         If Not String.IsNullOrWhiteSpace(_delayPath) AndAlso IO.File.Exists(_delayPath) Then
