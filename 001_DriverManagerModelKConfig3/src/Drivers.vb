@@ -1132,11 +1132,12 @@ Public Class Drivers
     End Function
 
     Private Shared Sub DoSaveAsync(fileName As String, combineCommandsTreeXmlFilename As String, cmdTreeXml As CommandsTreeXml)
-        ' GetSortedVendors sorts the shared Vendors list in place on a pool thread. Nothing is
-        ' written when there are no vendors, but DriversSaved is still raised.
+        ' GetSortedVendors sorts the shared Vendors list in place, on the caller's thread, before
+        ' every save. Nothing is written when there are no vendors, but DriversSaved is still raised.
+        GetInstance().GetSortedVendors()
         Dim t As Task = Nothing
         t = Task.Factory.StartNew(Sub()
-                                          If GetInstance().GetSortedVendors().Count > 0 Then
+                                          If GetInstance().Vendors.Count > 0 Then
                                               Try
                                                   Encryption.NewEncryptAndSerialize(fileName, GetInstance())
                                               Catch ex As Exception
