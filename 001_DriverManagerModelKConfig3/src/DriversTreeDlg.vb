@@ -50,6 +50,7 @@ Public Class DriversTreeDlg
     Private _showIRNodes As Boolean
     Private _showSerialNodes As Boolean
     Private _showAllNodes As Boolean = True
+    Private _treeViewOptionsKey As String
 
     Private _sortDriversByType As Boolean
 
@@ -267,13 +268,16 @@ Public Class DriversTreeDlg
         Try
 
             ' This is computed before the fields below are overwritten, because it compares the
-            ' new arguments with the previous settings. An empty tree always forces a first build.
+            ' new arguments with the previous settings. An empty tree always forces a first build,
+            ' and so does any rebuild since the last one made here (ShowDialog, a sort change).
+            Dim optionsKey As String = String.Join("|", doShowCommands, minSelectableLevel, showIRNodes, showSerialNodes, _sortDriversByType, IsLatestRevisions)
             Dim shouldRefreshDrivers =
                 (currentTreeView.Nodes.Count = 0 OrElse
                 _doShowCommands <> doShowCommands OrElse
                 _minSelectableLevel <> minSelectableLevel OrElse
                 _showIRNodes <> showIRNodes) OrElse
-                _showSerialNodes <> showSerialNodes
+                _showSerialNodes <> showSerialNodes OrElse
+                _treeViewOptionsKey <> optionsKey
 
             _defaultDriver = defaultDriver
 
@@ -291,6 +295,7 @@ Public Class DriversTreeDlg
 
             If shouldRefreshDrivers Then
                 RefreshDriversTree(currentTreeView)
+                _treeViewOptionsKey = optionsKey
             End If
 
             FocusOnDriver(currentTreeView, _defaultDriver)
@@ -734,6 +739,7 @@ Public Class DriversTreeDlg
 
         ' Rebuild errors are swallowed, and the data list is still rebuilt from whatever the tree
         ' holds.
+        _treeViewOptionsKey = Nothing
         Try
             If _sortDriversByType Then
                 SortTreeByType(currentTreeView, withRetrace, filterVendorOrType, filterDriver)
@@ -1573,6 +1579,10 @@ Public Class DriversTreeDlg
         ' PerformDriverItemAction.
         Dim fSelectedTreeNode = treeDrivers.SelectedNode
         _selectedDriver = New DriverTreeNode(fSelectedTreeNode.FullPath.Substring(fSelectedTreeNode.FullPath.IndexOf("\") + 1))
+        If _selectedDriver.GetVendor() Is Nothing Then
+            If DriversGlobals.ShowMessage IsNot Nothing Then DriversGlobals.ShowMessage.Invoke("Only a vendor can be duplicated.", String.Empty)
+            Exit Sub
+        End If
         ' Cloning first leaves the original vendor unchanged when the copy is renamed.
         Dim fVendor = _selectedDriver.GetVendor().Clone()
         Dim fVendorName As String = _selectedDriver.strVendor & "-Copy"
