@@ -213,7 +213,7 @@ Public Class DriversWebLoadUtl
     Private Function DownloadDriverFile(driverFileName As String) As String
         If _confDriverGetter IsNot Nothing Then
             Try
-                Dim driverStream = _confDriverGetter.GetDriverFile(driverFileName)
+                Using driverStream = _confDriverGetter.GetDriverFile(driverFileName)
                 If driverStream IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(DriverUtl.GetConfigDriversDirTemp) Then
 
                     If Not Directory.Exists(DriverUtl.GetConfigDriversDirTemp) Then
@@ -244,6 +244,7 @@ Public Class DriversWebLoadUtl
                     ' Returns the full local path. Nothing means the file was not saved.
                     Return fileName
                 End If
+                End Using
             Catch ex As Exception
             End Try
         End If
