@@ -38,6 +38,7 @@ Public Class KTouchDriverImporter
             Try
                 '' Set the unique name
                 Me.Name = GetUniqueName(name, commandNameList)
+                If commandNameList IsNot Nothing Then commandNameList.Add(Me.Name)
 
                 '' Set the command
                 Me.Command = command
