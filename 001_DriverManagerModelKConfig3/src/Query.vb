@@ -108,11 +108,11 @@ Public Class Query
             Return False
         End If
 
-        ' Assumes this query has at least as many slots as the other one.
+        ' The property pads a shorter array to 20 slots on both sides.
         For i As Integer = 0 To _query.QueryExceptedResult.Length - 1
-            If _queryExceptedResult(i)._commandString <> _query.QueryExceptedResult(i)._commandString Then Return False
-            If _queryExceptedResult(i)._statusKey <> _query.QueryExceptedResult(i)._statusKey Then Return False
-            If _queryExceptedResult(i)._ResultOperator._operator <> _query.QueryExceptedResult(i)._ResultOperator._operator Then Return False
+            If QueryExceptedResult(i)._commandString <> _query.QueryExceptedResult(i)._commandString Then Return False
+            If QueryExceptedResult(i)._statusKey <> _query.QueryExceptedResult(i)._statusKey Then Return False
+            If QueryExceptedResult(i)._ResultOperator._operator <> _query.QueryExceptedResult(i)._ResultOperator._operator Then Return False
         Next
         If Not _queryFormat.SameAs(_query.QueryFormat) Then Return False
         Return True
