@@ -46,6 +46,15 @@ Public Class CatalogueTests
         Dim file = NewCatalogue()
         System.IO.File.WriteAllText(file, "not a catalogue")
         Assert.False(Drivers.LoadDefault())
+
+        ' A broken old-format catalogue is restored from the backup of the last good load.
+        Drivers.GetInstance().AddVendor(Driver("Acme", "P1", "A", "Power On"))
+        SaveAndLoad(file)
+        System.IO.File.Delete(file)
+        System.IO.File.Delete(DriverUtl.GetConfigDriversStructPath())
+        System.IO.File.WriteAllText(Path.Combine(Path.GetDirectoryName(file), "Drivers3.xml"), "not a catalogue")
+        Assert.True(Drivers.LoadDefault())
+        Assert.Equal("Acme/P1/A:Power On", Names(Drivers.GetInstance()))
     End Sub
 
     <Fact>
@@ -54,14 +63,23 @@ Public Class CatalogueTests
         Drivers.GetInstance().AddVendor(Driver("Acme", "P1", "A", "Power On"))
         Threading.SynchronizationContext.SetSynchronizationContext(New Threading.SynchronizationContext())
         Dim saved As New Threading.ManualResetEvent(False)
-        Dim handler As Drivers.DriversSavedEventHandler = Sub(s, e) saved.Set()
+        Dim savedCount = 0
+        Dim handler As Drivers.DriversSavedEventHandler = Sub(s, e)
+                                                              savedCount += 1
+                                                              saved.Set()
+                                                          End Sub
         AddHandler Drivers.DriversSaved, handler
         Try
+            ' A save that cannot write shows the error instead of raising DriversSaved.
+            Drivers.SaveAsync(Path.Combine(Path.GetDirectoryName(file), "missing", Drivers.CONFIG_DRIVERS))
+            Assert.True(Threading.SpinWait.SpinUntil(Function() Not Drivers.IsSaving(), 10000))
             Drivers.SaveAsync(file)
             Assert.True(saved.WaitOne(10000))
         Finally
             RemoveHandler Drivers.DriversSaved, handler
         End Try
+        Assert.Equal(1, savedCount)
+        Assert.Single(Messages)
         Assert.True(Drivers.NewEncryptLoad(file))
         Assert.Equal("Acme/P1/A:Power On", Names(Drivers.GetInstance()))
     End Sub

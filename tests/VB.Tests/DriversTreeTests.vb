@@ -108,6 +108,11 @@ Public Class DriversTreeTests
         dlg.DriverFilter = Nothing
         dlg.SortDriversByType = True
         Assert.Equal("Projector", ChildNames(Find(dlg.DriverDataList, "Drivers")))
+        dlg.SetTreeView(view, Nothing, False, DriverLevels.LEVEL_REVISION, True, True)
+        Assert.Equal({"Projector"}, view.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+        dlg.SelectedDriverData = Find(dlg.DriverDataList, "Drivers", "Projector")
+        dlg.PerformDriverItemAction(DriversTreeDlg.ItemActionType.Duplicate)
+        Assert.Equal({"Only a vendor can be duplicated."}, Messages)
         Assert.True(New DriversTreeDlg().SortDriversByType)
         dlg.SortDriversByType = False
         Assert.False(New DriversTreeDlg().SortDriversByType)

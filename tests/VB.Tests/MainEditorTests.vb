@@ -45,8 +45,9 @@ Public Class MainEditorTests
         view.DeleteCommand()
         Assert.DoesNotContain("Freeze", ChildNames(Find(editor.DriverDataList, "Serial", "Device-Specific")))
 
-        ' Syntax and name of the selected command.
+        ' Syntax and name of the selected command; it has no bytes yet, so the test panel has none.
         editor.SelectedDriverData = Find(editor.DriverDataList, "Serial", "Device-Specific", "Aspect_Wide")
+        Assert.Null(CType(editor.TestCommandModel, DriverTestCommandManager).CurrentCommand)
         Dim info = editor.CommandInfoModel
         info.CommandSyntax = """ASPECT 1"",0xZZ"
         Assert.Equal(CommandSyntaxState.FORMAT_ERROR, info.CommandSyntaxCurrentState)

@@ -66,6 +66,13 @@ Public Class TableQueryEditorTests
         Assert.Contains("QueryCommand=""PWR?"",0x0D;", text)
         Assert.Contains("QueryFormat=" & QueryDetails.GenerateQueryString(query.QueryFormat) & ";", text)
         Assert.Contains(QueryDetails.GetExpectedResultDRVString(query, query.QueryExceptedResult).TrimEnd(), text)
+
+        ' A driver file whose query has both alerts keeps both, each with its own severity.
+        Dim plain = Path.Combine(Path.GetDirectoryName(file), "alerts.drv")
+        System.IO.File.WriteAllText(plain, text.Replace("QueryWaitTimeInterval=", "WARNING=90;" & vbCrLf & "CRITICAL=100;" & vbCrLf & "QueryWaitTimeInterval="))
+        Drivers.GetInstance().Vendors.Clear()
+        Assert.True(Drivers.GetInstance().AddDriverFromFile(plain))
+        Assert.Equal({"WARNING 90", "CRITICAL 100"}, New DriverTreeNode("Acme", "P1", "A").GetRevision().Queries.Single().Alerts.Select(Function(a) a._sevirity.ToString() & " " & a._value))
     End Sub
 
     <Fact>
