@@ -778,11 +778,11 @@ Public Class MainDriverEditorManager
     ''' </summary>
     Private Sub InitDriverDataList()
         _commandList = New List(Of DriverData)
-        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Serial)) With {.Index = 0})
-        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.IR)) With {.Index = 1})
-        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Serial_Replies)) With {.Index = 2})
-        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Tables)) With {.Index = 3})
-        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Queries)) With {.Index = 4})
+        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Serial)) With {.Index = TreeRoots.Serial})
+        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.IR)) With {.Index = TreeRoots.IR})
+        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Serial_Replies)) With {.Index = TreeRoots.Serial_Replies})
+        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Tables)) With {.Index = TreeRoots.Tables})
+        _commandList.Add(New DriverData([Enum].GetName(GetType(TreeRoots), TreeRoots.Queries)) With {.Index = TreeRoots.Queries})
     End Sub
 
     Private Sub AddGroupsToDriverList(ByVal group As CommandsTreeXml.CommandGroup, ByVal treeRootsList As List(Of TreeRoots))
@@ -1058,9 +1058,9 @@ Public Class MainDriverEditorManager
 
                 ' Roots 0, 1 and 2 are serial, IR and serial reply, which share the command info
                 ' panel.
-                If (SelectedDriverData.Parent.Parent.Index = 0 Or
-                    SelectedDriverData.Parent.Parent.Index = 1 Or
-                    SelectedDriverData.Parent.Parent.Index = 2) Then
+                If (SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial Or
+                    SelectedDriverData.Parent.Parent.Index = TreeRoots.IR Or
+                    SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies) Then
                     CommandInfoModel.CommandSyntax = String.Empty
                     CommandInfoModel.IsVisible = True
                     ' A Command node is the revision's own command and can be deleted and renamed.
@@ -1086,7 +1086,7 @@ Public Class MainDriverEditorManager
                         _driverTestCommandManager.EthernetProps = _currentRevision.EthernetSettings
                         _driverTestCommandManager.SerialProps = _currentRevision.SerialSettings
 
-                        If (SelectedDriverData.Parent.Parent.Index = 1) Then
+                        If (SelectedDriverData.Parent.Parent.Index = TreeRoots.IR) Then
                             ReadIRCommandModel.IsVisible = True
                             _driverReadIRCommandManager.CurrentCommandNonShared = currentCommand_
                             _driverReadIRCommandManager.CurrentCommand = currentCommand_.Bytes
@@ -1102,12 +1102,12 @@ Public Class MainDriverEditorManager
                         CommandInfoModel.IsCommandNameEditable = False
 
                         ' The shared entry's slot is chosen by root: serial, reply, otherwise IR.
-                        If (SelectedDriverData.Parent.Parent.Index = 0) Then
+                        If (SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial) Then
                             If (currentCommandShared.CommandInfoSerial IsNot Nothing) Then
                                 CommandInfoModel.CommandSyntax = DriversGlobals.BytesVectorToMix(currentCommandShared.CommandInfoSerial.Bytes, True)
                                 _driverTestCommandManager.CurrentCommand = currentCommandShared.CommandInfoSerial.Bytes
                             End If
-                        ElseIf (SelectedDriverData.Parent.Parent.Index = 2) Then
+                        ElseIf (SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies) Then
                             If (currentCommandShared.CommandInfoSerialReply IsNot Nothing) Then
                                 CommandInfoModel.CommandSyntax = DriversGlobals.BytesVectorToMix(currentCommandShared.CommandInfoSerialReply.Bytes, True)
                                 _driverTestCommandManager.CurrentCommand = currentCommandShared.CommandInfoSerialReply.Bytes
@@ -1127,7 +1127,7 @@ Public Class MainDriverEditorManager
                         _driverTestCommandManager.EthernetProps = _currentRevision.EthernetSettings
                         _driverTestCommandManager.SerialProps = _currentRevision.SerialSettings
 
-                        If (SelectedDriverData.Parent.Parent.Index = 1) Then
+                        If (SelectedDriverData.Parent.Parent.Index = TreeRoots.IR) Then
                             ReadIRCommandModel.IsVisible = True
                             _driverReadIRCommandManager.CurrentCommandNonShared = Nothing
                             _driverReadIRCommandManager.CurrentCommandShared = currentCommandShared
@@ -1137,14 +1137,14 @@ Public Class MainDriverEditorManager
                     End If
                     ' Captions are set on every selection, so reply captions never carry over to
                     ' other roots.
-                    If SelectedDriverData.Parent.Parent.Index = 2 Then
+                    If SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies Then
                         CommandInfoModel.CommandNameCaption = "Reply Name"
                         CommandInfoModel.CommandSyntaxCaption = "Reply Syntax"
                     Else
                         CommandInfoModel.CommandNameCaption = "Command Name"
                         CommandInfoModel.CommandSyntaxCaption = "Command Syntax"
                     End If
-                ElseIf (SelectedDriverData.Parent.Parent.Index = 3) Then
+                ElseIf (SelectedDriverData.Parent.Parent.Index = TreeRoots.Tables) Then
                     ' Shared tables and queries keep fixed names and cannot be deleted.
                     If Not (TypeOf SelectedDriverData.TreeNodeObject Is CommandsTreeXml.CommandId) Then
                         IsDeleteCommandEnabled = True
@@ -1166,7 +1166,7 @@ Public Class MainDriverEditorManager
 
                     _driverTableDetailsManager.IsVisible = True
 
-                ElseIf (SelectedDriverData.Parent.Parent.Index = 4) Then
+                ElseIf (SelectedDriverData.Parent.Parent.Index = TreeRoots.Queries) Then
                     If Not (TypeOf SelectedDriverData.TreeNodeObject Is CommandsTreeXml.CommandId) Then
                         IsDeleteCommandEnabled = True
                         _driverQueryDetailsManager.QueryNameEditable = True
@@ -1434,11 +1434,11 @@ Public Class MainDriverEditorManager
         ElseIf srcCommandShared IsNot Nothing Then
             ' A shared source supplies the slot of its own root. An empty slot means nothing is
             ' copied.
-            If src.Parent.Parent.Index = 0 AndAlso srcCommandShared.CommandInfoSerial IsNot Nothing Then
+            If src.Parent.Parent.Index = TreeRoots.Serial AndAlso srcCommandShared.CommandInfoSerial IsNot Nothing Then
                 srcCommand = srcCommandShared.CommandInfoSerial
-            ElseIf src.Parent.Parent.Index = 1 AndAlso srcCommandShared.CommandInfoIR IsNot Nothing Then
+            ElseIf src.Parent.Parent.Index = TreeRoots.IR AndAlso srcCommandShared.CommandInfoIR IsNot Nothing Then
                 srcCommand = srcCommandShared.CommandInfoIR
-            ElseIf src.Parent.Parent.Index = 2 AndAlso srcCommandShared.CommandInfoSerialReply IsNot Nothing Then
+            ElseIf src.Parent.Parent.Index = TreeRoots.Serial_Replies AndAlso srcCommandShared.CommandInfoSerialReply IsNot Nothing Then
                 srcCommand = srcCommandShared.CommandInfoSerialReply
             End If
         End If
@@ -1584,11 +1584,11 @@ Public Class MainDriverEditorManager
         If selgroup IsNot Nothing Then
             Dim selCommand As Command = Nothing
             If selectedCommandShared IsNot Nothing Then
-                If SelectedDriverData.Parent.Parent.Index = 0 Then
+                If SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial Then
                     selCommand = selectedCommandShared.CommandInfoSerial
-                ElseIf SelectedDriverData.Parent.Parent.Index = 1 Then
+                ElseIf SelectedDriverData.Parent.Parent.Index = TreeRoots.IR Then
                     selCommand = selectedCommandShared.CommandInfoIR
-                ElseIf SelectedDriverData.Parent.Parent.Index = 2 Then
+                ElseIf SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies Then
                     selCommand = selectedCommandShared.CommandInfoSerialReply
                 End If
             End If
@@ -1622,11 +1622,11 @@ Public Class MainDriverEditorManager
         If (selgroup IsNot Nothing) Then
             Dim selCommand As Command = Nothing
             If selectedCommandShared IsNot Nothing Then
-                If SelectedDriverData.Parent.Parent.Index = 0 Then
+                If SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial Then
                     selCommand = selectedCommandShared.CommandInfoSerial
-                ElseIf SelectedDriverData.Parent.Parent.Index = 1 Then
+                ElseIf SelectedDriverData.Parent.Parent.Index = TreeRoots.IR Then
                     selCommand = selectedCommandShared.CommandInfoIR
-                ElseIf SelectedDriverData.Parent.Parent.Index = 2 Then
+                ElseIf SelectedDriverData.Parent.Parent.Index = TreeRoots.Serial_Replies Then
                     selCommand = selectedCommandShared.CommandInfoSerialReply
                 End If
             End If
