@@ -364,7 +364,6 @@ Public Class DriverUtl
 
             End Using
         Catch ex As Exception
-            Dim d = "111"
         End Try
         Return retDrivers
     End Function

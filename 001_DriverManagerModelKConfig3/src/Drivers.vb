@@ -1285,7 +1285,6 @@ Public Class Drivers
         ' 3 and 4.
         For Each param As String In params
             If param.Contains("{") Then
-                paramCount = paramCount
                 paramsIsIgnored = True
 
             ElseIf Not paramsIsIgnored Then
@@ -1293,7 +1292,6 @@ Public Class Drivers
             End If
 
             If param.Contains("}") Then
-                paramCountMax = paramCountMax
                 paramsMaxIsIgnored = True
             ElseIf Not paramsMaxIsIgnored Then
                 paramCountMax += 1

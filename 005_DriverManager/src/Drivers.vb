@@ -1102,7 +1102,6 @@ Public Class Drivers
         ' fields strictly between them. Without a "{", nothing is read.
         For Each param As String In params
             If param.Contains("{") Then
-                commandsCount = commandsCount
                 startCountCommand = True
             Else
                 If Not startCountCommand Then
@@ -1110,7 +1109,6 @@ Public Class Drivers
                 End If
             End If
             If param.Contains("}") Then
-                countCommandInQueries = countCommandInQueries
                 startCountCommandInQueries = True
             Else
                 If Not startCountCommandInQueries Then
