@@ -1138,11 +1138,7 @@ Public Class Drivers
         Dim t As Task = Nothing
         t = Task.Factory.StartNew(Sub()
                                           If GetInstance().Vendors.Count > 0 Then
-                                              Try
-                                                  Encryption.NewEncryptAndSerialize(fileName, GetInstance())
-                                              Catch ex As Exception
-                                                  Throw
-                                              End Try
+                                              Encryption.NewEncryptAndSerialize(fileName, GetInstance())
                                           End If
                                       End Sub
                        ).ContinueWith(Sub(x)
