@@ -386,7 +386,7 @@ namespace KPacketModel
                             if (reader.IsStartElement()) {
                                 string fileType = reader.GetAttribute("type");
                                 string fileName = reader.GetAttribute("name");
-                                fileNames += "'" + fileName + "'?";
+                                fileNames += fileName + "?";
                                 // check sub elements
                                 if (reader.ReadToDescendant("FileParam"))
                                 {  
@@ -437,7 +437,7 @@ namespace KPacketModel
                 // trim trailing whitespace
                 fileNames = fileNames.TrimEnd();
                 // create the list
-                fileNames = fileNames.Substring(0, fileNames.LastIndexOf('?') - 1);
+                fileNames = fileNames.Substring(0, fileNames.LastIndexOf('?'));
                 files = fileNames.Split('?');
                 // close the reader
                 reader.Close();
@@ -672,24 +672,23 @@ namespace KPacketModel
         private static List<string> UnzipKptFile(string srcFilePath)
         {
             List<string> innerFilesPath = new List<string>();
+            string extractToDir = null;
             try
             {
                 using (ZipFile zip = ZipFile.Read(srcFilePath))
                 {
-                    // The password depends on the static fileName, not on the archive being read.
-                    // CreateFenvitixKpt sets fileName to the destination path first, so a ".kptw"
-                    // destination makes every source package open with an empty password, and any
-                    // other destination opens them with the fixed one.
-                    zip.Password = !string.IsNullOrWhiteSpace(fileName) && Path.GetExtension(fileName).ToLower() != ".kptw" ? "123" : string.Empty;
+                    // The password follows the package being read: a ".kptw" package has none, any
+                    // other opens with the fixed one.
+                    zip.Password = !string.IsNullOrWhiteSpace(srcFilePath) && Path.GetExtension(srcFilePath).ToLower() != ".kptw" ? "123" : string.Empty;
                     // The temporary folder goes one level above the source folder. For example,
                     // "C:\pk\src\a.kpt" extracts to "C:\pk\a_temp".
-                    string extractToDir = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(srcFilePath)), Path.GetFileNameWithoutExtension(srcFilePath) + "_temp");
+                    extractToDir = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(srcFilePath)), Path.GetFileNameWithoutExtension(srcFilePath) + "_temp");
                     // The trailing separator keeps "C:\pk\a_temp2\x" from passing the prefix check
                     // meant for "C:\pk\a_temp".
                     string extractRoot = Path.GetFullPath(extractToDir).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
                     // Every entry is checked before anything is extracted. One entry that resolves
-                    // outside the folder stops the whole package, and the catch below then returns
-                    // an empty list and leaves the source file undeleted.
+                    // outside the folder stops the whole package, and the catch below fails the
+                    // build and leaves the source file undeleted.
                     foreach (ZipEntry entry in zip)
                     {
                         string entryPath = Path.GetFullPath(Path.Combine(extractToDir, entry.FileName));
@@ -710,9 +709,8 @@ namespace KPacketModel
                         {
                             string newFilePath = Path.Combine(Path.GetDirectoryName(srcFilePath), Path.GetFileName(zipFile));
                             // The copy does not overwrite. If a file with the same name already
-                            // sits next to the package, this throws, the files copied so far are
-                            // returned, and the temporary folder and the package are left in
-                            // place.
+                            // sits next to the package, this throws and the catch below fails the
+                            // build.
                             File.Copy(zipFile, newFilePath);
                             innerFilesPath.Add(newFilePath);
                         }
@@ -727,6 +725,11 @@ namespace KPacketModel
             catch (Exception ex)
             {
                 Console.WriteLine("Error :" + ex.Message);
+                // The package stays, so the files copied from it and the temporary folder go, and
+                // the failure is passed on: the build reports it instead of leaving the files out.
+                innerFilesPath.ForEach(File.Delete);
+                if (extractToDir != null && Directory.Exists(extractToDir)) Directory.Delete(extractToDir, true);
+                throw;
             }
 
             return innerFilesPath;

@@ -33,7 +33,7 @@ namespace KPacketModel
             packetCreator.crcs = new string[count];
             for (int i = 0; i < count; i++)
             {
-                string name = packetCreator.files[i].Trim('\'');
+                string name = packetCreator.files[i];
                 packetCreator.files[i] = Path.Combine(scriptDir, name);
                 packetCreator.xmlfiles[i] = !Path.IsPathRooted(name) ? name
                     : name.Contains("\\") ? name.Substring(name.LastIndexOf('\\') + 1) : Path.GetFileName(name);

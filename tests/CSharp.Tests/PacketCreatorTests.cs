@@ -99,7 +99,7 @@ namespace CSharp.Tests
             Assert.True(packetCreator.IsLoadDoneSend);
             Assert.Equal(new[] { "VS-88" }, packetCreator.modelList);
             Assert.Equal("1.0|out|fw.kpt", packetCreator.version + "|" + packetCreator.outputDir + "|" + packetCreator.outputFile);
-            Assert.Equal(new[] { Path.Combine(dir, "main.fw"), Path.Combine(dir, "sub/logic.fpga") }, packetCreator.files.Select(f => f.Trim('\'')));
+            Assert.Equal(new[] { Path.Combine(dir, "main.fw"), Path.Combine(dir, "sub/logic.fpga") }, packetCreator.files);
             var param = packetCreator.FileParamList.Single();
             Assert.Equal("4|2|fpga", param.EraseStartBlock + "|" + param.EraseNumberOfBlocks + "|" + param.FirmType);
             Assert.True(param.IsApplyEraseToFile("sub/logic.fpga"));
@@ -111,7 +111,7 @@ namespace CSharp.Tests
             packetCreator.createScriptTemplate();
             Assert.True(packetCreator.loadScript(Path.Combine(dir, "template_script.xml")));
             Assert.Equal(new[] { "_MODEL1_", "_MODEL2_" }, packetCreator.modelList);
-            Assert.Equal(new[] { "_PATH1_", "_PATH2_" }, packetCreator.files.Select(f => f.Trim('\'')));
+            Assert.Equal(new[] { "_PATH1_", "_PATH2_" }, packetCreator.files);
         }
 
         [Fact]
@@ -123,6 +123,8 @@ namespace CSharp.Tests
             File.Move(Path.Combine(dir, "out", "fw.kpt"), Path.Combine(src, "old.kpt"));
             File.WriteAllText(Path.Combine(src, "extra.mf"), "mf");
             var dst = Path.Combine(dir, "new.kpt");
+            // A build to a .kptw before this one leaves the password of the package as it is.
+            Assert.True(packetCreator.CreateFenvitixKpt("FX-1", Path.Combine(dir, "sub"), Path.Combine(dir, "web.kptw")));
             Assert.True(packetCreator.CreateFenvitixKpt("FX-1", src, dst));
             Assert.Equal(new[] { "extra.mf", "main.fw" }, Directory.GetFiles(src).Select(Path.GetFileName).OrderBy(n => n));
             using (var zip = ZipFile.Read(dst))
@@ -151,6 +153,18 @@ namespace CSharp.Tests
             var dst = Path.Combine(dir, "no-such-folder", "new.kpt");
             Assert.False(packetCreator.CreateFenvitixKpt("FX-1", Path.Combine(dir, "sub"), dst));
             Assert.False(File.Exists(dst));
+
+            // A package that holds a file already beside it: the build fails and the folder stays as it was.
+            File.WriteAllText(Path.Combine(dir, "extra.mf"), "mf");
+            Assert.Equal(0, Program.Main(new[] { Script("main.fw", "extra.mf") }));
+            var src = Path.Combine(dir, "src");
+            Directory.CreateDirectory(src);
+            File.Move(Path.Combine(dir, "out", "fw.kpt"), Path.Combine(src, "old.kpt"));
+            File.WriteAllText(Path.Combine(src, "main.fw"), "loose");
+            Assert.False(packetCreator.CreateFenvitixKpt("FX-1", src, Path.Combine(dir, "new.kpt")));
+            Assert.Equal(new[] { "main.fw", "old.kpt" }, Directory.GetFiles(src).Select(Path.GetFileName).OrderBy(n => n));
+            Assert.Equal("loose", File.ReadAllText(Path.Combine(src, "main.fw")));
+            Assert.False(Directory.Exists(Path.Combine(dir, "old_temp")));
         }
     }
 }
