@@ -341,11 +341,10 @@ Public Class DriverCommandsTreeEditorManager
 
             Dim tableOrQuery = "Table name"
             ' Only the first table group and the first query group are edited. Other entries in
-            ' TableCommands or QueryCommands are not touched.
-            Dim parentGroup = _xml.TableCommands(0)
+            ' TableCommands or QueryCommands are not touched. Only the current type's list is read.
+            Dim parentGroup = If(currentType = DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Queries, _xml.QueryCommands(0), _xml.TableCommands(0))
             If currentType = DriverManagerModel.KConfig3.CommandsTreeXml.CommandGroupTypes.Queries Then
                 tableOrQuery = "Query name"
-                parentGroup = _xml.QueryCommands(0)
             End If
             Select Case type
                 Case CommandTreeActionType.Add
@@ -520,6 +519,8 @@ Public Class DriverCommandsTreeEditorManager
         ' the device, so those assignments are not written back into the device's Groups list.
         If ignoreCheckboxes Then Exit Sub
         Dim selectedDevice = GetSelectedXmlDeviceType()
+        ' With no device type there is no list to write the group into.
+        If selectedDevice Is Nothing Then Exit Sub
         If item.IsChecked Then
             ' This keeps a group name from being listed twice for the same device type.
             If Not selectedDevice.Groups.Contains(item.Text) Then

@@ -81,5 +81,15 @@ Public Class DriverEditorTests
         Assert.Equal({"Power", "Volume", "Input", "Picture"}, saved.GetDeviceTypeByName("Display").Groups)
         Assert.Equal({"Power", "Input"}, saved.GetDeviceTypeByName("Projector").Groups)
         Assert.Equal({"Volume_Level", "Bass_Level"}, saved.TableCommands(0).Commands.Select(Function(c) c.Name))
+
+        ' A tree with groups but no device types and no table group: a group can be ticked and a query added.
+        Dim bare As New CommandsTreeXml With {.CommandGroups = {New CommandsTreeXml.CommandGroup With {.Name = "Power"}}.ToList,
+            .DeviceTypes = New List(Of CommandsTreeXml.DeviceType), .TableCommands = New List(Of CommandsTreeXml.CommandGroup),
+            .QueryCommands = {New CommandsTreeXml.CommandGroup With {.Name = "Queries"}}.ToList}
+        editor = New DriverCommandsTreeEditorManager(bare)
+        editor.GroupEditorPanelModel.Items(0).IsChecked = True
+        editor.SelectedType = "Queries"
+        answers.Enqueue("Power_State") : editor.TableAction(CommandTreeActionType.Add)
+        Assert.Equal("Power_State", Texts(editor.TableEditorPanelModel))
     End Sub
 End Class
