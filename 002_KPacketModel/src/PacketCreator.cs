@@ -679,7 +679,7 @@ namespace KPacketModel
                 {
                     // The password follows the package being read: a ".kptw" package has none, any
                     // other opens with the fixed one.
-                    zip.Password = !string.IsNullOrWhiteSpace(srcFilePath) && Path.GetExtension(srcFilePath).ToLower() != ".kptw" ? "123" : string.Empty;
+                    zip.Password = Path.GetExtension(srcFilePath).ToLower() != ".kptw" ? "123" : string.Empty;
                     // The temporary folder goes one level above the source folder. For example,
                     // "C:\pk\src\a.kpt" extracts to "C:\pk\a_temp".
                     extractToDir = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(srcFilePath)), Path.GetFileNameWithoutExtension(srcFilePath) + "_temp");
@@ -728,7 +728,7 @@ namespace KPacketModel
                 // The package stays, so the files copied from it and the temporary folder go, and
                 // the failure is passed on: the build reports it instead of leaving the files out.
                 innerFilesPath.ForEach(File.Delete);
-                if (extractToDir != null && Directory.Exists(extractToDir)) Directory.Delete(extractToDir, true);
+                if (Directory.Exists(extractToDir)) Directory.Delete(extractToDir, true);
                 throw;
             }
 
